@@ -20,3 +20,4 @@ Imports System.Runtime.InteropServices
 <Assembly: AssemblyTrademark("")> 
 
 <Assembly: AssemblyCulture("")> 
+<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("Epc.Tests")>
