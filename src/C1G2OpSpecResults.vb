@@ -535,14 +535,15 @@ Friend NotInheritable Class UnknownTlv
     End Sub
 
     ''' <summary>
-    ''' This is the only constructor that sets TlvType, and because the field is ReadOnly it cannot
-    ''' change after construction.
+    ''' This constructor and the reader one set TlvType, and because the field is ReadOnly it
+    ''' cannot change after construction.
     ''' </summary>
     Protected Sub New(ByVal elementType As UShort)
         TlvType = elementType
     End Sub
 
     Protected Friend Sub New(ByVal buffer As BigEndianReader)
+        TlvType = ReadId(buffer)
         Deserialize(buffer)
     End Sub
 

@@ -177,10 +177,10 @@ Friend NotInheritable Class Calvenex96Tag
 
     Public Property Partition26 As Partition
         Get
-            Return CType(CByte(GetBits(StringResources.ReadString(2446), EmbeddedData.ReadInt32(1884), EmbeddedData.ReadInt32(1888), CULng(EmbeddedData.ReadInt32(1892)), CULng(EmbeddedData.ReadInt32(1896)))), Partition)
+            Return CType(CByte(GetField(StringResources.ReadString(2446), EmbeddedData.ReadInt32(1884), EmbeddedData.ReadInt32(1888), CULng(EmbeddedData.ReadInt32(1892)), CULng(EmbeddedData.ReadInt32(1896)))), Partition)
         End Get
         Protected Set(value As Partition)
-            SetBits(StringResources.ReadString(2446), EmbeddedData.ReadInt32(1900), EmbeddedData.ReadInt32(1904), CULng(EmbeddedData.ReadInt32(1908)), CULng(EmbeddedData.ReadInt32(1912)), CULng(value))
+            SetField(StringResources.ReadString(2446), EmbeddedData.ReadInt32(1900), EmbeddedData.ReadInt32(1904), CULng(EmbeddedData.ReadInt32(1908)), CULng(EmbeddedData.ReadInt32(1912)), CULng(value))
         End Set
     End Property
 
@@ -191,10 +191,10 @@ Friend NotInheritable Class Calvenex96Tag
     ''' </summary>
     Public Property Company As String
         Get
-            Return GetBits(StringResources.ReadString(2465), EmbeddedData.ReadInt32(1916), EmbeddedData.ReadInt32(1920), New EpcTag2.ValueFormatter(AddressOf FormatEncodedValue))
+            Return GetField(StringResources.ReadString(2465), EmbeddedData.ReadInt32(1916), EmbeddedData.ReadInt32(1920), New EpcTag2.ValueFormatter(AddressOf FormatEncodedValue))
         End Get
         Set(value As String)
-            SetBits(StringResources.ReadString(2465), EmbeddedData.ReadInt32(1924), EmbeddedData.ReadInt32(1928), New EpcTag2.ValueParser(AddressOf ParseEncodedValue), value)
+            SetField(StringResources.ReadString(2465), EmbeddedData.ReadInt32(1924), EmbeddedData.ReadInt32(1928), New EpcTag2.ValueParser(AddressOf ParseEncodedValue), value)
         End Set
     End Property
 
@@ -208,58 +208,58 @@ Friend NotInheritable Class Calvenex96Tag
 
     Public ReadOnly Property ItemNumber As Integer
         Get
-            Return CInt(GetBits(StringResources.ReadString(2488), EmbeddedData.ReadInt32(1936), EmbeddedData.ReadInt32(1940), CULng(EmbeddedData.ReadInt32(1944)), CULng(EmbeddedData.ReadInt32(1948))))
+            Return CInt(GetField(StringResources.ReadString(2488), EmbeddedData.ReadInt32(1936), EmbeddedData.ReadInt32(1940), CULng(EmbeddedData.ReadInt32(1944)), CULng(EmbeddedData.ReadInt32(1948))))
         End Get
     End Property
 
     Public ReadOnly Property EncodedValue As ULong
         Get
-            Return GetBits(StringResources.ReadString(2531), EmbeddedData.ReadInt32(1952), EmbeddedData.ReadInt32(1956), CULng(EmbeddedData.ReadInt32(1960)), CULng(EmbeddedData.ReadInt64(1964)))
+            Return GetField(StringResources.ReadString(2531), EmbeddedData.ReadInt32(1952), EmbeddedData.ReadInt32(1956), CULng(EmbeddedData.ReadInt32(1960)), CULng(EmbeddedData.ReadInt64(1964)))
         End Get
     End Property
 
     Public Property PartitionCopy As Partition
         Get
-            Return CType(CByte(GetBits(StringResources.ReadString(2568), EmbeddedData.ReadInt32(1972), EmbeddedData.ReadInt32(1976), CULng(EmbeddedData.ReadInt32(1980)), CULng(EmbeddedData.ReadInt32(1984)))), Partition)
+            Return CType(CByte(GetField(StringResources.ReadString(2568), EmbeddedData.ReadInt32(1972), EmbeddedData.ReadInt32(1976), CULng(EmbeddedData.ReadInt32(1980)), CULng(EmbeddedData.ReadInt32(1984)))), Partition)
         End Get
         Protected Set(value As Partition)
-            SetBits(StringResources.ReadString(2568), EmbeddedData.ReadInt32(1988), EmbeddedData.ReadInt32(1992), CULng(EmbeddedData.ReadInt32(1996)), CULng(EmbeddedData.ReadInt32(2000)), CULng(value))
+            SetField(StringResources.ReadString(2568), EmbeddedData.ReadInt32(1988), EmbeddedData.ReadInt32(1992), CULng(EmbeddedData.ReadInt32(1996)), CULng(EmbeddedData.ReadInt32(2000)), CULng(value))
         End Set
     End Property
 
     Public Property Header6 As Byte
         Get
-            Return CByte(GetBits(StringResources.ReadString(2599), EmbeddedData.ReadInt32(2004), EmbeddedData.ReadInt32(2008), CULng(EmbeddedData.ReadInt32(2012)), CULng(EmbeddedData.ReadInt32(2016))))
+            Return CByte(GetField(StringResources.ReadString(2599), EmbeddedData.ReadInt32(2004), EmbeddedData.ReadInt32(2008), CULng(EmbeddedData.ReadInt32(2012)), CULng(EmbeddedData.ReadInt32(2016))))
         End Get
         Set(value As Byte)
-            SetBits(StringResources.ReadString(2599), EmbeddedData.ReadInt32(2020), EmbeddedData.ReadInt32(2024), CULng(EmbeddedData.ReadInt32(2028)), CULng(EmbeddedData.ReadInt32(2032)), CULng(value))
+            SetField(StringResources.ReadString(2599), EmbeddedData.ReadInt32(2020), EmbeddedData.ReadInt32(2024), CULng(EmbeddedData.ReadInt32(2028)), CULng(EmbeddedData.ReadInt32(2032)), CULng(value))
         End Set
     End Property
 
     Public Property Reserved As Byte
         Get
-            Return CByte(GetBits(StringResources.ReadString(2616), EmbeddedData.ReadInt32(2036), EmbeddedData.ReadInt32(2040), CULng(EmbeddedData.ReadInt32(2044)), CULng(EmbeddedData.ReadInt32(2048))))
+            Return CByte(GetField(StringResources.ReadString(2616), EmbeddedData.ReadInt32(2036), EmbeddedData.ReadInt32(2040), CULng(EmbeddedData.ReadInt32(2044)), CULng(EmbeddedData.ReadInt32(2048))))
         End Get
         Set(value As Byte)
-            SetBits(StringResources.ReadString(2616), EmbeddedData.ReadInt32(2052), EmbeddedData.ReadInt32(2056), CULng(EmbeddedData.ReadInt32(2060)), CULng(EmbeddedData.ReadInt32(2064)), CULng(value))
+            SetField(StringResources.ReadString(2616), EmbeddedData.ReadInt32(2052), EmbeddedData.ReadInt32(2056), CULng(EmbeddedData.ReadInt32(2060)), CULng(EmbeddedData.ReadInt32(2064)), CULng(value))
         End Set
     End Property
 
     Public Property Channel As Byte
         Get
-            Return CByte(GetBits(StringResources.ReadString(2637), EmbeddedData.ReadInt32(2068), EmbeddedData.ReadInt32(2072), CULng(EmbeddedData.ReadInt32(2076)), CULng(EmbeddedData.ReadInt32(2080))))
+            Return CByte(GetField(StringResources.ReadString(2637), EmbeddedData.ReadInt32(2068), EmbeddedData.ReadInt32(2072), CULng(EmbeddedData.ReadInt32(2076)), CULng(EmbeddedData.ReadInt32(2080))))
         End Get
         Set(value As Byte)
-            SetBits(StringResources.ReadString(2637), EmbeddedData.ReadInt32(2084), EmbeddedData.ReadInt32(2088), CULng(EmbeddedData.ReadInt32(2092)), CULng(EmbeddedData.ReadInt32(2096)), CULng(value))
+            SetField(StringResources.ReadString(2637), EmbeddedData.ReadInt32(2084), EmbeddedData.ReadInt32(2088), CULng(EmbeddedData.ReadInt32(2092)), CULng(EmbeddedData.ReadInt32(2096)), CULng(value))
         End Set
     End Property
 
     Public Property IssueDate As DateTime
         Get
-            Return GetBits(StringResources.ReadString(2658), EmbeddedData.ReadInt32(2100), EmbeddedData.ReadInt32(2104), New EpcTag2.DateDecoder(AddressOf DecodeDate))
+            Return GetField(StringResources.ReadString(2658), EmbeddedData.ReadInt32(2100), EmbeddedData.ReadInt32(2104), New EpcTag2.DateDecoder(AddressOf DecodeDate))
         End Get
         Set(value As DateTime)
-            SetBits(StringResources.ReadString(2658), EmbeddedData.ReadInt32(2108), EmbeddedData.ReadInt32(2112), New EpcTag2.DateEncoder(AddressOf EncodeDate), value)
+            SetField(StringResources.ReadString(2658), EmbeddedData.ReadInt32(2108), EmbeddedData.ReadInt32(2112), New EpcTag2.DateEncoder(AddressOf EncodeDate), value)
         End Set
     End Property
 
@@ -279,25 +279,25 @@ Friend NotInheritable Class Calvenex96Tag
 
     Public Property Sequence As Byte
         Get
-            Return CByte(GetBits(StringResources.ReadString(2679), EmbeddedData.ReadInt32(2120), EmbeddedData.ReadInt32(2124), CULng(EmbeddedData.ReadInt32(2128)), CULng(EmbeddedData.ReadInt32(2132))))
+            Return CByte(GetField(StringResources.ReadString(2679), EmbeddedData.ReadInt32(2120), EmbeddedData.ReadInt32(2124), CULng(EmbeddedData.ReadInt32(2128)), CULng(EmbeddedData.ReadInt32(2132))))
         End Get
         Set(value As Byte)
-            SetBits(StringResources.ReadString(2679), EmbeddedData.ReadInt32(2136), EmbeddedData.ReadInt32(2140), CULng(EmbeddedData.ReadInt32(2144)), CULng(EmbeddedData.ReadInt32(2148)), CULng(value))
+            SetField(StringResources.ReadString(2679), EmbeddedData.ReadInt32(2136), EmbeddedData.ReadInt32(2140), CULng(EmbeddedData.ReadInt32(2144)), CULng(EmbeddedData.ReadInt32(2148)), CULng(value))
         End Set
     End Property
 
     Public Property SerialNumber As UShort
         Get
-            Return CUShort(GetBits(StringResources.ReadString(2690), EmbeddedData.ReadInt32(2152), EmbeddedData.ReadInt32(2156), CULng(EmbeddedData.ReadInt32(2160)), CULng(EmbeddedData.ReadInt32(2164))))
+            Return CUShort(GetField(StringResources.ReadString(2690), EmbeddedData.ReadInt32(2152), EmbeddedData.ReadInt32(2156), CULng(EmbeddedData.ReadInt32(2160)), CULng(EmbeddedData.ReadInt32(2164))))
         End Get
         Set(value As UShort)
-            SetBits(StringResources.ReadString(2690), EmbeddedData.ReadInt32(2168), EmbeddedData.ReadInt32(2172), CULng(EmbeddedData.ReadInt32(2176)), CULng(EmbeddedData.ReadInt32(2180)), CULng(value))
+            SetField(StringResources.ReadString(2690), EmbeddedData.ReadInt32(2168), EmbeddedData.ReadInt32(2172), CULng(EmbeddedData.ReadInt32(2176)), CULng(EmbeddedData.ReadInt32(2180)), CULng(value))
         End Set
     End Property
 
     Public ReadOnly Property PrimaryKey As ULong
         Get
-            Return GetBits(StringResources.ReadString(2717), EmbeddedData.ReadInt32(2184), EmbeddedData.ReadInt32(2188))
+            Return GetField(StringResources.ReadString(2717), EmbeddedData.ReadInt32(2184), EmbeddedData.ReadInt32(2188))
         End Get
     End Property
 
@@ -371,7 +371,7 @@ Friend NotInheritable Class Calvenex96Tag
         Dim valid As Boolean = EmbeddedData.ReadInt32(2224) <> 0
         valid = Me.IsBitsValid(StringResources.ReadString(2446), EmbeddedData.ReadInt32(2228), EmbeddedData.ReadInt32(2232), CULng(EmbeddedData.ReadInt32(2236)), CULng(EmbeddedData.ReadInt32(2240)))
         If valid Then
-            valid = IsValidNumericId(GetBits(StringResources.ReadString(2465), EmbeddedData.ReadInt32(2244), EmbeddedData.ReadInt32(2248)))
+            valid = IsValidNumericId(GetField(StringResources.ReadString(2465), EmbeddedData.ReadInt32(2244), EmbeddedData.ReadInt32(2248)))
         End If
         If valid Then
             valid = Me.IsBitsValid(StringResources.ReadString(2568), EmbeddedData.ReadInt32(2252), EmbeddedData.ReadInt32(2256), CULng(EmbeddedData.ReadInt32(2260)), CULng(EmbeddedData.ReadInt32(2264)))
@@ -386,7 +386,7 @@ Friend NotInheritable Class Calvenex96Tag
             valid = Me.IsBitsValid(StringResources.ReadString(2637), EmbeddedData.ReadInt32(2300), EmbeddedData.ReadInt32(2304), CULng(EmbeddedData.ReadInt32(2308)), CULng(EmbeddedData.ReadInt32(2312)))
         End If
         If valid Then
-            valid = IsValidDate(CUShort(Me.GetBits(StringResources.ReadString(2658), EmbeddedData.ReadInt32(2316), EmbeddedData.ReadInt32(2320))))
+            valid = IsValidDate(CUShort(Me.GetField(StringResources.ReadString(2658), EmbeddedData.ReadInt32(2316), EmbeddedData.ReadInt32(2320))))
         End If
         If valid Then
             valid = Me.IsBitsValid(StringResources.ReadString(2679), EmbeddedData.ReadInt32(2324), EmbeddedData.ReadInt32(2328), CULng(EmbeddedData.ReadInt32(2332)), CULng(EmbeddedData.ReadInt32(2336)))

@@ -76,10 +76,10 @@ Friend NotInheritable Class CalvenexEmployeeTag
         Get
             ' The getter turns the stored serial bits back into text through FormatSerialBits. It
             ' throws if the bits do not decode to a valid serial.
-            Return Me.GetStringValue(StringResources.ReadString(5267), EmbeddedData.ReadInt32(2948), EmbeddedData.ReadInt32(2952), AddressOf FormatSerialBits)
+            Return Me.GetField(StringResources.ReadString(5267), EmbeddedData.ReadInt32(2948), EmbeddedData.ReadInt32(2952), AddressOf FormatSerialBits)
         End Get
         Set(ByVal Value As String)
-            Me.SetStringValue(StringResources.ReadString(5267), EmbeddedData.ReadInt32(2956), EmbeddedData.ReadInt32(2960), AddressOf ParseSerialBits, Value)
+            Me.SetField(StringResources.ReadString(5267), EmbeddedData.ReadInt32(2956), EmbeddedData.ReadInt32(2960), AddressOf ParseSerialBits, Value)
         End Set
     End Property
 
@@ -114,7 +114,7 @@ Friend NotInheritable Class CalvenexEmployeeTag
         If valid Then valid = IsBitsValid(StringResources.ReadString(5297), EmbeddedData.ReadInt32(2988), EmbeddedData.ReadInt32(2992), CULng(EmbeddedData.ReadInt32(2996)), CULng(EmbeddedData.ReadInt32(3000)))
         ' The serial is checked by decoding its stored bits, not by reading any text kept on the
         ' object.
-        If valid Then valid = CalvenexEmployeeTag.IsValidSerialBits(Me.GetStringValue(StringResources.ReadString(5267), EmbeddedData.ReadInt32(3004), EmbeddedData.ReadInt32(3008)))
+        If valid Then valid = CalvenexEmployeeTag.IsValidSerialBits(Me.GetField(StringResources.ReadString(5267), EmbeddedData.ReadInt32(3004), EmbeddedData.ReadInt32(3008)))
         If valid Then valid = Me.IsBitsValid(StringResources.ReadString(5316), EmbeddedData.ReadInt32(3012), EmbeddedData.ReadInt32(3016), CULng(EmbeddedData.ReadInt32(3020)), CULng(EmbeddedData.ReadInt32(3024)))
         Return valid
     End Function

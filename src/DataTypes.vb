@@ -184,7 +184,7 @@ Friend MustInherit Class CompactElement
         Dim flag, header, elementType As Byte
         ' Taken before the header byte is read, so it can be compared with TotalLength, which
         ' includes the header.
-        Dim remaining As Long = reader.Remaining
+        Dim remaining As Long = reader.RemainingBytes
         If remaining < EmbeddedData.ReadInt32(6444) Then
             Throw New Exception(StringResources.ReadString(15772))
         End If
@@ -222,7 +222,7 @@ Friend MustInherit Class CompactElement
     ''' Peeks without consuming, so the chosen element's ReadHeader can still read the same header.
     ''' </summary>
     Protected Friend Shared Function IsCompact(ByVal reader As BigEndianReader) As Boolean
-        If reader.Remaining < EmbeddedData.ReadInt32(6488) Then
+        If reader.RemainingBytes < EmbeddedData.ReadInt32(6488) Then
             Throw New Exception(StringResources.ReadString(16312))
         End If
         Dim flag As Byte
@@ -232,7 +232,7 @@ Friend MustInherit Class CompactElement
     End Function
 
     Protected Friend Shared Shadows Function ReadId(ByVal reader As BigEndianReader) As Byte
-        If reader.Remaining < EmbeddedData.ReadInt32(6504) Then
+        If reader.RemainingBytes < EmbeddedData.ReadInt32(6504) Then
             Throw New Exception(StringResources.ReadString(16452))
         End If
         Dim header As Byte = reader.PeekByte()
@@ -265,7 +265,7 @@ Friend MustInherit Class WideElement
         Dim flag As Byte
         Dim header, elementType As UShort
         ' Taken before the header is read, because the length field counts the header bytes too.
-        Dim remaining As Long = reader.Remaining
+        Dim remaining As Long = reader.RemainingBytes
         If remaining < EmbeddedData.ReadInt32(6520) Then
             Throw New Exception(StringResources.ReadString(16600))
         End If
@@ -300,7 +300,7 @@ Friend MustInherit Class WideElement
     End Sub
 
     Protected Friend Function IsWideId(ByVal reader As BigEndianReader) As Boolean
-        If reader.Remaining < EmbeddedData.ReadInt32(6564) Then
+        If reader.RemainingBytes < EmbeddedData.ReadInt32(6564) Then
             Throw New Exception(StringResources.ReadString(17183))
         End If
         Dim flag As Byte
@@ -313,7 +313,7 @@ Friend MustInherit Class WideElement
     ''' Peeks only. The reader position is unchanged.
     ''' </summary>
     Protected Friend Shared Shadows Function ReadId(ByVal reader As BigEndianReader) As UShort
-        If reader.Remaining < EmbeddedData.ReadInt32(6580) Then
+        If reader.RemainingBytes < EmbeddedData.ReadInt32(6580) Then
             Throw New Exception(StringResources.ReadString(17327))
         End If
         Dim header As UShort = reader.PeekUInt16()

@@ -83,7 +83,7 @@ Friend NotInheritable Class MessageFactory
 			Case CUInt(EmbeddedData.ReadInt32(16112))
 				Return New TagEventEntry(reader)
 			Case CUInt(EmbeddedData.ReadInt32(16116))
-				Return New C1G2LlrpCapabilities(reader)
+				Return New MotoC1G2LlrpCapabilities(reader)
 			Case CUInt(EmbeddedData.ReadInt32(16120))
 				Return New C1G2ExtendedPc(reader)
 			Case CUInt(EmbeddedData.ReadInt32(16124))

@@ -186,9 +186,9 @@ Friend NotInheritable Class TrialTracker
 
         Dim now As Date = Date.Now
 
-        ' Sessions step by 10 until they reach MaxSessions * 4 - 1. With MaxSessions 10 the limit
+        ' Sessions step by 10 until they reach AttributeBits * 4 - 1. With AttributeBits 10 the limit
         ' is 39, and the count stops at 40 after stepping from 30.
-        If Me._sessionCount >= ((Me._storage.MaxSessions * 4) - 1) Then
+        If Me._sessionCount >= ((Me._storage.AttributeBits * 4) - 1) Then
             ' nothing to do
         Else
             Me._sessionCount += 10

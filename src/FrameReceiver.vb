@@ -106,7 +106,7 @@ Friend NotInheritable Class FrameReceiver
                 RaiseEvent FrameReceived(RxFrame)
             Loop
             REM Keep the unparsed bytes for the next call
-            RxData = cbArray.ReadBytes(CUInt(cbArray.Remaining))
+            RxData = cbArray.ReadBytes(CUInt(cbArray.RemainingBytes))
         Catch ex As Exception
             ' After an unexpected failure the buffer holds only a copy of this chunk. Earlier
             ' leftover bytes are dropped.

@@ -160,10 +160,10 @@ Friend NotInheritable Class Gdti96Tag
     ''' </remarks>
     Public Property Filter5() As Byte
         Get
-            Return CByte(Me.GetValueDecimal(StringResources.ReadString(4469), EmbeddedData.ReadInt32(10808), EmbeddedData.ReadInt32(10812), CULng(EmbeddedData.ReadInt32(10816)), CULng(EmbeddedData.ReadInt32(10820))))
+            Return CByte(Me.GetField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(10808), EmbeddedData.ReadInt32(10812), CULng(EmbeddedData.ReadInt32(10816)), CULng(EmbeddedData.ReadInt32(10820))))
         End Get
         Set(ByVal value As Byte)
-            Me.SetValueDecimal(StringResources.ReadString(4469), EmbeddedData.ReadInt32(10824), EmbeddedData.ReadInt32(10828), CULng(EmbeddedData.ReadInt32(10832)), CULng(EmbeddedData.ReadInt32(10836)), value)
+            Me.SetField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(10824), EmbeddedData.ReadInt32(10828), CULng(EmbeddedData.ReadInt32(10832)), CULng(EmbeddedData.ReadInt32(10836)), value)
         End Set
     End Property
 
@@ -177,7 +177,7 @@ Friend NotInheritable Class Gdti96Tag
     ''' </summary>
     Public Property Partition19() As Byte
         Get
-            Return CByte(Me.GetValueDecimal(StringResources.ReadString(26546), EmbeddedData.ReadInt32(10840), EmbeddedData.ReadInt32(10844), CULng(EmbeddedData.ReadInt32(10848)), CULng(EmbeddedData.ReadInt32(10852))))
+            Return CByte(Me.GetField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(10840), EmbeddedData.ReadInt32(10844), CULng(EmbeddedData.ReadInt32(10848)), CULng(EmbeddedData.ReadInt32(10852))))
         End Get
         Protected Set(ByVal value As Byte)
             ' Changing the partition moves the boundary between company prefix and reference.
@@ -189,7 +189,7 @@ Friend NotInheritable Class Gdti96Tag
                 ' Clear the fields that depend on the partition
                 Me.CompanyPrefix = CULng(EmbeddedData.ReadInt32(10856))
                 Me.AssetReference = CULng(EmbeddedData.ReadInt32(10860))
-                Me.SetValueDecimal(StringResources.ReadString(26546), EmbeddedData.ReadInt32(10864), EmbeddedData.ReadInt32(10868), CULng(EmbeddedData.ReadInt32(10872)), CULng(EmbeddedData.ReadInt32(10876)), value)
+                Me.SetField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(10864), EmbeddedData.ReadInt32(10868), CULng(EmbeddedData.ReadInt32(10872)), CULng(EmbeddedData.ReadInt32(10876)), value)
             End If
         End Set
     End Property
@@ -208,10 +208,10 @@ Friend NotInheritable Class Gdti96Tag
         Get
             ' The field width is taken from the current partition, so an invalid stored partition
             ' makes this throw through ValidatePartition.
-            Return Me.GetValueDecimal(StringResources.ReadString(26577), EmbeddedData.ReadInt32(10880), EmbeddedData.ReadInt32(10884) - Me.CompanyPrefixBits, CULng(EmbeddedData.ReadInt32(10888)), Me.MaxCompanyPrefix)
+            Return Me.GetField(StringResources.ReadString(26577), EmbeddedData.ReadInt32(10880), EmbeddedData.ReadInt32(10884) - Me.CompanyPrefixBits, CULng(EmbeddedData.ReadInt32(10888)), Me.MaxCompanyPrefix)
         End Get
         Set(ByVal value As UInt64)
-            Me.SetValueDecimal(StringResources.ReadString(26577), EmbeddedData.ReadInt32(10892), EmbeddedData.ReadInt32(10896) - Me.CompanyPrefixBits, CULng(EmbeddedData.ReadInt32(10900)), Me.MaxCompanyPrefix, value)
+            Me.SetField(StringResources.ReadString(26577), EmbeddedData.ReadInt32(10892), EmbeddedData.ReadInt32(10896) - Me.CompanyPrefixBits, CULng(EmbeddedData.ReadInt32(10900)), Me.MaxCompanyPrefix, value)
         End Set
     End Property
 
@@ -229,10 +229,10 @@ Friend NotInheritable Class Gdti96Tag
         Get
             ' The start of the reference depends on CompanyPrefixBits. After a partition change,
             ' the same stored bits are read at different offsets.
-            Return Me.GetValueDecimal(StringResources.ReadString(26606), EmbeddedData.ReadInt32(10904) - Me.CompanyPrefixBits, EmbeddedData.ReadInt32(10908), CULng(EmbeddedData.ReadInt32(10912)), Me.MaxAssetReference)
+            Return Me.GetField(StringResources.ReadString(26606), EmbeddedData.ReadInt32(10904) - Me.CompanyPrefixBits, EmbeddedData.ReadInt32(10908), CULng(EmbeddedData.ReadInt32(10912)), Me.MaxAssetReference)
         End Get
         Set(ByVal value As UInt64)
-            Me.SetValueDecimal(StringResources.ReadString(26606), EmbeddedData.ReadInt32(10916) - Me.CompanyPrefixBits, EmbeddedData.ReadInt32(10920), CULng(EmbeddedData.ReadInt32(10924)), Me.MaxAssetReference, value)
+            Me.SetField(StringResources.ReadString(26606), EmbeddedData.ReadInt32(10916) - Me.CompanyPrefixBits, EmbeddedData.ReadInt32(10920), CULng(EmbeddedData.ReadInt32(10924)), Me.MaxAssetReference, value)
         End Set
     End Property
 
@@ -244,10 +244,10 @@ Friend NotInheritable Class Gdti96Tag
     ''' </summary>
     Public Property SerialNumber() As UInt64
         Get
-            Return Me.GetValueDecimal(StringResources.ReadString(2690), EmbeddedData.ReadInt32(10928), EmbeddedData.ReadInt32(10932), CULng(EmbeddedData.ReadInt32(10936)), CULng(EmbeddedData.ReadInt64(10940)))
+            Return Me.GetField(StringResources.ReadString(2690), EmbeddedData.ReadInt32(10928), EmbeddedData.ReadInt32(10932), CULng(EmbeddedData.ReadInt32(10936)), CULng(EmbeddedData.ReadInt64(10940)))
         End Get
         Set(ByVal value As UInt64)
-            Me.SetValueDecimal(StringResources.ReadString(2690), EmbeddedData.ReadInt32(10948), EmbeddedData.ReadInt32(10952), CULng(EmbeddedData.ReadInt32(10956)), CULng(EmbeddedData.ReadInt64(10960)), value)
+            Me.SetField(StringResources.ReadString(2690), EmbeddedData.ReadInt32(10948), EmbeddedData.ReadInt32(10952), CULng(EmbeddedData.ReadInt32(10956)), CULng(EmbeddedData.ReadInt64(10960)), value)
         End Set
     End Property
 

@@ -250,18 +250,18 @@ Friend NotInheritable Class Giai96Tag
 
     Public Property Filter() As Byte
         Get
-            Return CByte(Me.GetBitField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(11612), _
+            Return CByte(Me.GetField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(11612), _
                                         EmbeddedData.ReadInt32(11616), CULng(EmbeddedData.ReadInt32(11620)), CULng(EmbeddedData.ReadInt32(11624))))
         End Get
         Set(ByVal value As Byte)
-            Me.SetBitField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(11628), _
+            Me.SetField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(11628), _
                            EmbeddedData.ReadInt32(11632), CULng(EmbeddedData.ReadInt32(11636)), CULng(EmbeddedData.ReadInt32(11640)), value)
         End Set
     End Property
 
     Public Property Partition() As Byte
         Get
-            Return CByte(Me.GetBitField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(11644), _
+            Return CByte(Me.GetField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(11644), _
                                         EmbeddedData.ReadInt32(11648), CULng(EmbeddedData.ReadInt32(11652)), CULng(EmbeddedData.ReadInt32(11656))))
         End Get
         Protected Set(ByVal value As Byte)
@@ -271,7 +271,7 @@ Friend NotInheritable Class Giai96Tag
             If value <> Partition Then
                 Me.CompanyPrefix = CULng(EmbeddedData.ReadInt32(11660))
                 Me.SerialNumber = CULng(EmbeddedData.ReadInt32(11664))
-                Me.SetBitField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(11668), EmbeddedData.ReadInt32(11672), CULng(EmbeddedData.ReadInt32(11676)), CULng(EmbeddedData.ReadInt32(11680)), _
+                Me.SetField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(11668), EmbeddedData.ReadInt32(11672), CULng(EmbeddedData.ReadInt32(11676)), CULng(EmbeddedData.ReadInt32(11680)), _
                                value)
             End If
         End Set
@@ -281,11 +281,11 @@ Friend NotInheritable Class Giai96Tag
         Get
             ' The offset subtracts CompanyPrefixBits, so the prefix position moves whenever
             ' Partition changes.
-            Return Me.GetBitField(StringResources.ReadString(26577), EmbeddedData.ReadInt32(11684), _
+            Return Me.GetField(StringResources.ReadString(26577), EmbeddedData.ReadInt32(11684), _
                                   (EmbeddedData.ReadInt32(11688) - CompanyPrefixBits), CULng(EmbeddedData.ReadInt32(11692)), MaxCompanyPrefix)
         End Get
         Set(ByVal value As ULong)
-            Me.SetBitField(StringResources.ReadString(26577), EmbeddedData.ReadInt32(11696), _
+            Me.SetField(StringResources.ReadString(26577), EmbeddedData.ReadInt32(11696), _
                            (EmbeddedData.ReadInt32(11700) - CompanyPrefixBits), CULng(EmbeddedData.ReadInt32(11704)), MaxCompanyPrefix, value)
         End Set
     End Property
@@ -294,11 +294,11 @@ Friend NotInheritable Class Giai96Tag
         Get
             ' The serial's position is also computed from CompanyPrefixBits and shifts with
             ' the partition.
-            Return Me.GetBitField(StringResources.ReadString(27425), _
+            Return Me.GetField(StringResources.ReadString(27425), _
                                   (EmbeddedData.ReadInt32(11708) - CompanyPrefixBits), EmbeddedData.ReadInt32(11712), CULng(EmbeddedData.ReadInt32(11716)), MaxSerialNumber)
         End Get
         Set(ByVal value As ULong)
-            Me.SetBitField(StringResources.ReadString(27425), _
+            Me.SetField(StringResources.ReadString(27425), _
                            (EmbeddedData.ReadInt32(11720) - CompanyPrefixBits), EmbeddedData.ReadInt32(11724), CULng(EmbeddedData.ReadInt32(11728)), MaxSerialNumber, _
                            value)
         End Set

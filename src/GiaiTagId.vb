@@ -112,16 +112,16 @@ Friend NotInheritable Class GiaiTagId
 
     Public Property Filter12() As Byte
         Get
-            Return CByte(Me.getcomponent(StringResources.ReadString(4469), EmbeddedData.ReadInt32(11232), EmbeddedData.ReadInt32(11236), CULng(EmbeddedData.ReadInt32(11240)), CULng(EmbeddedData.ReadInt32(11244))))
+            Return CByte(Me.GetField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(11232), EmbeddedData.ReadInt32(11236), CULng(EmbeddedData.ReadInt32(11240)), CULng(EmbeddedData.ReadInt32(11244))))
         End Get
         Set(ByVal value As Byte)
-            Me.setcomponent(StringResources.ReadString(4469), EmbeddedData.ReadInt32(11248), EmbeddedData.ReadInt32(11252), CULng(EmbeddedData.ReadInt32(11256)), CULng(EmbeddedData.ReadInt32(11260)), CULng(value))
+            Me.SetField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(11248), EmbeddedData.ReadInt32(11252), CULng(EmbeddedData.ReadInt32(11256)), CULng(EmbeddedData.ReadInt32(11260)), CULng(value))
         End Set
     End Property
 
     Public Property Partition25() As Byte
         Get
-            Return CByte(Me.getcomponent(StringResources.ReadString(26546), EmbeddedData.ReadInt32(11264), EmbeddedData.ReadInt32(11268), CULng(EmbeddedData.ReadInt32(11272)), CULng(EmbeddedData.ReadInt32(11276))))
+            Return CByte(Me.GetField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(11264), EmbeddedData.ReadInt32(11268), CULng(EmbeddedData.ReadInt32(11272)), CULng(EmbeddedData.ReadInt32(11276))))
         End Get
         Protected Set(ByVal value As Byte)
             ' Serial and AssetType are cleared while the old partition is still stored, so
@@ -131,7 +131,7 @@ Friend NotInheritable Class GiaiTagId
             If value <> Partition25 Then
                 Serial = CULng(EmbeddedData.ReadInt32(11280))
                 Me.AssetType = StringResources.ReadString(5025)
-                Me.setcomponent(StringResources.ReadString(26546), EmbeddedData.ReadInt32(11284), EmbeddedData.ReadInt32(11288), CULng(EmbeddedData.ReadInt32(11292)), CULng(EmbeddedData.ReadInt32(11296)), CULng(value))
+                Me.SetField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(11284), EmbeddedData.ReadInt32(11288), CULng(EmbeddedData.ReadInt32(11292)), CULng(EmbeddedData.ReadInt32(11296)), CULng(value))
             End If
         End Set
     End Property
@@ -140,19 +140,19 @@ Friend NotInheritable Class GiaiTagId
         Get
             ' The serial's bit position moves with CompanyPrefixLength, so it depends on the
             ' current partition. Its upper bound is also partition-dependent.
-            Return Me.getcomponent(StringResources.ReadString(26577), EmbeddedData.ReadInt32(11300), EmbeddedData.ReadInt32(11304) - CompanyPrefixLength, CULng(EmbeddedData.ReadInt32(11308)), MaxSerial)
+            Return Me.GetField(StringResources.ReadString(26577), EmbeddedData.ReadInt32(11300), EmbeddedData.ReadInt32(11304) - CompanyPrefixLength, CULng(EmbeddedData.ReadInt32(11308)), MaxSerial)
         End Get
         Set(ByVal value As ULong)
-            Me.setcomponent(StringResources.ReadString(26577), EmbeddedData.ReadInt32(11312), EmbeddedData.ReadInt32(11316) - CompanyPrefixLength, CULng(EmbeddedData.ReadInt32(11320)), MaxSerial, value)
+            Me.SetField(StringResources.ReadString(26577), EmbeddedData.ReadInt32(11312), EmbeddedData.ReadInt32(11316) - CompanyPrefixLength, CULng(EmbeddedData.ReadInt32(11320)), MaxSerial, value)
         End Set
     End Property
 
     Public Property AssetType() As String
         Get
-            Return Me.getcomponent(StringResources.ReadString(27425), EmbeddedData.ReadInt32(11324) - CompanyPrefixLength, EmbeddedData.ReadInt32(11328), EmbeddedData.ReadInt32(11332), New EpcTag2.BytesFormatter(AddressOf FromBytes))
+            Return Me.GetField(StringResources.ReadString(27425), EmbeddedData.ReadInt32(11324) - CompanyPrefixLength, EmbeddedData.ReadInt32(11328), EmbeddedData.ReadInt32(11332), New EpcTag2.BytesFormatter(AddressOf FromBytes))
         End Get
         Set(ByVal value As String)
-            Me.setcomponent(StringResources.ReadString(27425), EmbeddedData.ReadInt32(11336) - CompanyPrefixLength, EmbeddedData.ReadInt32(11340), EmbeddedData.ReadInt32(11344), New EpcTag2.BytesParser(AddressOf GetBytes), value)
+            Me.SetField(StringResources.ReadString(27425), EmbeddedData.ReadInt32(11336) - CompanyPrefixLength, EmbeddedData.ReadInt32(11340), EmbeddedData.ReadInt32(11344), New EpcTag2.BytesParser(AddressOf GetBytes), value)
         End Set
     End Property
 

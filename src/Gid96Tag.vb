@@ -66,7 +66,7 @@ Imports System.Text.RegularExpressions
             With Me
                 ' Each field's getter and setter pass the same Min and Max constants, so read and
                 ' write use one range.
-                Return .cbdc7e6a354851e15bdcfa26547bb7266( _
+                Return .GetField( _
                         StringResources.ReadString(28648), _
                         EmbeddedData.ReadInt32(11968), _
                         EmbeddedData.ReadInt32(11972), _
@@ -76,7 +76,7 @@ Imports System.Text.RegularExpressions
         End Get
         Set(ByVal value As ULong)
             With Me
-                .c70e4e63f1139184b82dd6b6d7a033d21( _
+                .SetField( _
                         StringResources.ReadString(28648), _
                         EmbeddedData.ReadInt32(11984), _
                         EmbeddedData.ReadInt32(11988), _
@@ -89,7 +89,7 @@ Imports System.Text.RegularExpressions
     Public Property ObjectClass() As ULong
         Get
             With Me
-                Return .cbdc7e6a354851e15bdcfa26547bb7266( _
+                Return .GetField( _
                         StringResources.ReadString(28693), _
                         EmbeddedData.ReadInt32(12000), _
                         EmbeddedData.ReadInt32(12004), _
@@ -99,7 +99,7 @@ Imports System.Text.RegularExpressions
         End Get
         Set(ByVal value As ULong)
             With Me
-                .c70e4e63f1139184b82dd6b6d7a033d21( _
+                .SetField( _
                         StringResources.ReadString(28693), _
                         EmbeddedData.ReadInt32(12016), _
                         EmbeddedData.ReadInt32(12020), _
@@ -112,7 +112,7 @@ Imports System.Text.RegularExpressions
     Public Property SerialNumber() As ULong
         Get
             With Me
-                Return .cbdc7e6a354851e15bdcfa26547bb7266( _
+                Return .GetField( _
                                                         StringResources.ReadString(2690), _
                                                         EmbeddedData.ReadInt32(12032), _
                                                         EmbeddedData.ReadInt32(12036), _
@@ -123,7 +123,7 @@ Imports System.Text.RegularExpressions
         Set(ByVal value As ULong)
             ' Set 36 bit field
             With Me
-                .c70e4e63f1139184b82dd6b6d7a033d21( _
+                .SetField( _
                                     StringResources.ReadString(2690), _
                                     EmbeddedData.ReadInt32(12052), _
                                     EmbeddedData.ReadInt32(12056), _

@@ -95,10 +95,10 @@ Imports System.Text.RegularExpressions
   '''<summary>The Filter value</summary>
   Public Property Filter2 As Byte
     Get
-      With Me : Return CByte(.GetBitField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(12592), EmbeddedData.ReadInt32(12596), CULng(EmbeddedData.ReadInt32(12600)), CULng(EmbeddedData.ReadInt32(12604)))) : End With
+      With Me : Return CByte(.GetField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(12592), EmbeddedData.ReadInt32(12596), CULng(EmbeddedData.ReadInt32(12600)), CULng(EmbeddedData.ReadInt32(12604)))) : End With
     End Get
     Set(ByVal value As Byte)
-      SetBitField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(12608), EmbeddedData.ReadInt32(12612), CULng(EmbeddedData.ReadInt32(12616)), CULng(EmbeddedData.ReadInt32(12620)), value)
+      SetField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(12608), EmbeddedData.ReadInt32(12612), CULng(EmbeddedData.ReadInt32(12616)), CULng(EmbeddedData.ReadInt32(12620)), value)
     End Set
   End Property
 
@@ -106,7 +106,7 @@ Imports System.Text.RegularExpressions
   '''<summary>The Partition value</summary>
   Public Property Partition16 As Byte
     Get
-      Return CByte(GetBitField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(12624), EmbeddedData.ReadInt32(12628), CULng(EmbeddedData.ReadInt32(12632)), CULng(EmbeddedData.ReadInt32(12636))))
+      Return CByte(GetField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(12624), EmbeddedData.ReadInt32(12628), CULng(EmbeddedData.ReadInt32(12632)), CULng(EmbeddedData.ReadInt32(12636))))
     End Get
     Protected Set(ByVal value As Byte)
       ' The setter does nothing when the partition is unchanged. Otherwise it resets
@@ -117,7 +117,7 @@ Imports System.Text.RegularExpressions
         CompanyPrefix = CULng(EmbeddedData.ReadInt32(12640))
         SerialNumber = CULng(EmbeddedData.ReadInt32(12644))
 
-        With Me : .SetBitField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(12648), EmbeddedData.ReadInt32(12652), CULng(EmbeddedData.ReadInt32(12656)), CULng(EmbeddedData.ReadInt32(12660)), value) : End With
+        With Me : .SetField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(12648), EmbeddedData.ReadInt32(12652), CULng(EmbeddedData.ReadInt32(12656)), CULng(EmbeddedData.ReadInt32(12660)), value) : End With
       End If
     End Set
   End Property
@@ -128,10 +128,10 @@ Imports System.Text.RegularExpressions
     Get
       ' The bit offset subtracts CompanyPrefixLength, so the same stored bits read differently
       ' under another partition. The upper bound is MaxCompanyPrefix for the current partition.
-      With Me : Return .GetBitField(StringResources.ReadString(26577), EmbeddedData.ReadInt32(12664), EmbeddedData.ReadInt32(12668) - CompanyPrefixLength, CULng(EmbeddedData.ReadInt32(12672)), MaxCompanyPrefix) : End With
+      With Me : Return .GetField(StringResources.ReadString(26577), EmbeddedData.ReadInt32(12664), EmbeddedData.ReadInt32(12668) - CompanyPrefixLength, CULng(EmbeddedData.ReadInt32(12672)), MaxCompanyPrefix) : End With
     End Get
     Set(ByVal value As ULong)
-      With Me : .SetBitField(StringResources.ReadString(26577), EmbeddedData.ReadInt32(12676), EmbeddedData.ReadInt32(12680) - CompanyPrefixLength, CULng(EmbeddedData.ReadInt32(12684)), MaxCompanyPrefix, value) : End With
+      With Me : .SetField(StringResources.ReadString(26577), EmbeddedData.ReadInt32(12676), EmbeddedData.ReadInt32(12680) - CompanyPrefixLength, CULng(EmbeddedData.ReadInt32(12684)), MaxCompanyPrefix, value) : End With
     End Set
   End Property
 
@@ -140,10 +140,10 @@ Imports System.Text.RegularExpressions
     Get
       ' The start position shifts with CompanyPrefixLength, so this field moves whenever
       ' Partition16 changes.
-      With Me : Return .GetBitField(StringResources.ReadString(28893), EmbeddedData.ReadInt32(12688) - CompanyPrefixLength, EmbeddedData.ReadInt32(12692), CULng(EmbeddedData.ReadInt32(12696)), MaxSerialNumber) : End With
+      With Me : Return .GetField(StringResources.ReadString(28893), EmbeddedData.ReadInt32(12688) - CompanyPrefixLength, EmbeddedData.ReadInt32(12692), CULng(EmbeddedData.ReadInt32(12696)), MaxSerialNumber) : End With
     End Get
     Set(ByVal value As ULong)
-      With Me : .SetBitField(StringResources.ReadString(28893), EmbeddedData.ReadInt32(12700) - CompanyPrefixLength, EmbeddedData.ReadInt32(12704), CULng(EmbeddedData.ReadInt32(12708)), MaxSerialNumber, value) : End With
+      With Me : .SetField(StringResources.ReadString(28893), EmbeddedData.ReadInt32(12700) - CompanyPrefixLength, EmbeddedData.ReadInt32(12704), CULng(EmbeddedData.ReadInt32(12708)), MaxSerialNumber, value) : End With
     End Set
   End Property
 
@@ -151,10 +151,10 @@ Imports System.Text.RegularExpressions
   Public Property Extension As ULong
     Get
       ' The upper bound is read as a 64-bit value, unlike the 32-bit bounds of the other fields.
-      Return GetBitField(StringResources.ReadString(2690), EmbeddedData.ReadInt32(12712), EmbeddedData.ReadInt32(12716), CULng(EmbeddedData.ReadInt32(12720)), CULng(EmbeddedData.ReadInt64(12724)))
+      Return GetField(StringResources.ReadString(2690), EmbeddedData.ReadInt32(12712), EmbeddedData.ReadInt32(12716), CULng(EmbeddedData.ReadInt32(12720)), CULng(EmbeddedData.ReadInt64(12724)))
     End Get
     Set(ByVal value As ULong)
-      With Me : .SetBitField(StringResources.ReadString(2690), EmbeddedData.ReadInt32(12732), EmbeddedData.ReadInt32(12736), CULng(EmbeddedData.ReadInt32(12740)), CULng(EmbeddedData.ReadInt64(12744)), value) : End With
+      With Me : .SetField(StringResources.ReadString(2690), EmbeddedData.ReadInt32(12732), EmbeddedData.ReadInt32(12736), CULng(EmbeddedData.ReadInt32(12740)), CULng(EmbeddedData.ReadInt64(12744)), value) : End With
     End Set
   End Property
 

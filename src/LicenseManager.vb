@@ -164,7 +164,7 @@ Friend NotInheritable Class LicenseManager
       writer.WriteStartElement(rootElementName)
       Select Case licenseMode
         Case 0, 2
-          writer.WriteElementString(StringResources.ReadString(490), AppAccess.DefaultApp.Info.Version.ToString())
+          writer.WriteElementString(StringResources.ReadString(490), My.Application.Info.Version.ToString())
           writer.WriteElementString(StringResources.ReadString(505), LicenseKey)
           writer.WriteElementString(StringResources.ReadString(514), encodedDeviceId)
           writer.WriteElementString(StringResources.ReadString(523), RenleTro.Security.EncryptStringMD5(encodedDeviceId & esn))

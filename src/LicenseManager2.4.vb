@@ -168,10 +168,10 @@ Partial Public Class LicenseManager2
     Private Sub CloseLicenseStream(ByVal signal As Boolean)
         Try
             If Notifier IsNot Nothing Then
-                ' The status read is discarded. It happens only when signal is True and always
+                ' The previous count that Release returns is discarded. It happens only when signal is True and always
                 ' before Close.
                 If signal Then
-                    Dim result As Integer = Notifier.GetStatus(EmbeddedData.ReadInt32(25339))
+                    Dim result As Integer = Notifier.Release(EmbeddedData.ReadInt32(25339))
                 End If
                 Notifier.Close()
                 Notifier = Nothing
@@ -249,6 +249,26 @@ Partial Public Class LicenseManager2
         Catch
         End Try
         Return FallbackValue
+    End Function
+
+    ''' <summary>
+    ''' The stored setting for key, or defaultValue when there is none.
+    ''' </summary>
+    Friend Function GetSettingValue(ByVal key As String, ByVal defaultValue As String) As String
+        Monitor.Initialize()
+        Dim value As Object = Monitor._entries(key)
+        If value Is Nothing Then
+            Return defaultValue
+        End If
+        Return value.ToString()
+    End Function
+
+    ''' <summary>
+    ''' True when the file's strong-name signature verifies.
+    ''' </summary>
+    Friend Shared Function VerifyAssemblyFile(ByVal path As String) As Boolean
+        Dim wasVerified As Boolean
+        Return NativeMethods.StrongNameSignatureVerificationEx(path, True, wasVerified) AndAlso wasVerified
     End Function
 
     ''' <summary>

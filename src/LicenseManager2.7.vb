@@ -62,7 +62,7 @@ Partial Public Class LicenseManager2
             Flags = CType(CInt(Flags) Or EmbeddedData.ReadInt32(26091), StatusFlags)
             ' GetBytes throws ArgumentNullException if ActivationNote is Nothing. The same applies
             ' to Hash and Label below.
-            Dim outbytes As Byte() = Text.Encoding.UTF8.GetBytes(ActivationNote)
+            Dim outbytes As Byte() = System.Text.Encoding.UTF8.GetBytes(ActivationNote)
             ' The UShort cast throws OverflowException above 65535 bytes. A 3-byte note gives the
             ' prefix {3, 0} in little-endian byte order.
             Dim outlen As Byte() = BitConverter.GetBytes(CType(outbytes.Length, UShort))
@@ -151,7 +151,7 @@ Partial Public Class LicenseManager2
             Dim ms As New IO.MemoryStream
             ' BinaryWriter writes in little-endian order. A string gets a 7-bit-encoded length
             ' prefix before its UTF-8 bytes, and each version part takes 4 bytes as an Integer.
-            Dim writer As New IO.BinaryWriter(ms, Text.Encoding.UTF8)
+            Dim writer As New IO.BinaryWriter(ms, System.Text.Encoding.UTF8)
             writer.Write(CByte(AssemblyFlags))
             If (CInt(AssemblyFlags) And EmbeddedData.ReadInt32(26271)) <> 0 Then
                 writer.Write(AssemblyId.Name)
@@ -183,7 +183,7 @@ Partial Public Class LicenseManager2
         Dim cfAssembly As Byte() = Nothing
         If (CInt(Flags) And EmbeddedData.ReadInt32(26299)) <> 0 Then
             Flags = CType(CInt(Flags) Or EmbeddedData.ReadInt32(26303), StatusFlags)
-            Dim outbytes As Byte() = Text.Encoding.UTF8.GetBytes(Hash)
+            Dim outbytes As Byte() = System.Text.Encoding.UTF8.GetBytes(Hash)
             Dim outlen As Byte() = BitConverter.GetBytes(CType(outbytes.Length, UShort))
             cfAssembly = New Byte(outbytes.Length + EmbeddedData.ReadInt32(26307) - 1) {}
             outlen.CopyTo(cfAssembly, EmbeddedData.ReadInt32(26311))
@@ -204,7 +204,7 @@ Partial Public Class LicenseManager2
         Dim cfNamespace As Byte() = Nothing
         If (CInt(Flags) And EmbeddedData.ReadInt32(26343)) <> 0 Then
             Flags = CType(CInt(Flags) Or EmbeddedData.ReadInt32(26347), StatusFlags)
-            Dim outbytes As Byte() = Text.Encoding.UTF8.GetBytes(Label)
+            Dim outbytes As Byte() = System.Text.Encoding.UTF8.GetBytes(Label)
             Dim outlen As Byte() = BitConverter.GetBytes(CType(outbytes.Length, UShort))
             cfNamespace = New Byte(outbytes.Length + EmbeddedData.ReadInt32(26351) - 1) {}
             outlen.CopyTo(cfNamespace, EmbeddedData.ReadInt32(26355))

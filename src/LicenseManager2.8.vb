@@ -78,11 +78,11 @@ Partial Public Class LicenseManager2
         Me.CopyBaseState(source)
         Me.ProductId = source.ProductId
         Me.QuotaData = source.QuotaData
-        ' QuotaData and CurrentSession are shared with the source, not duplicated, and their Owner
+        ' QuotaData and CurrentSession are shared with the source, not duplicated, and their owner
         ' is pointed at this instance, so the source's objects now report this instance as owner.
-        If Not Me.QuotaData Is Nothing Then Me.QuotaData.Owner = Me
+        If Not Me.QuotaData Is Nothing Then Me.QuotaData._storage = Me
         Me.CurrentSession = source.CurrentSession
-        If Not Me.CurrentSession Is Nothing Then Me.CurrentSession.Owner = Me
+        If Not Me.CurrentSession Is Nothing Then Me.CurrentSession._owner = Me
         Me.Status = source.Status
 
         ' --- clear the persisted-fields of the other object

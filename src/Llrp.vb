@@ -435,7 +435,7 @@ Friend MustInherit Class VendorParameter
 		' This reads vendor and subtype without consuming the header: it throws when too few
 		' bytes remain, and otherwise restores the position so the whole parameter can still
 		' be read from its start.
-		If backing.Remaining < EmbeddedData.ReadInt32(7764) Then Throw New System.Exception(StringResources.ReadString(20685))
+		If backing.RemainingBytes < EmbeddedData.ReadInt32(7764) Then Throw New System.Exception(StringResources.ReadString(20685))
 		Dim start As Long = backing.Position
 		Dim length As UInt16
 		Dim type As UInt16

@@ -99,12 +99,12 @@ Friend NotInheritable Class PlacardIdentifier
     ''' </summary>
     Public Property Urn() As String
         Get
-            Return ReadField(StringResources.ReadString(5962), EmbeddedData.ReadInt32(3268), EmbeddedData.ReadInt32(3272), New EpcTag2.ValueFormatter(AddressOf DecodeSerial))
+            Return GetField(StringResources.ReadString(5962), EmbeddedData.ReadInt32(3268), EmbeddedData.ReadInt32(3272), New EpcTag2.ValueFormatter(AddressOf DecodeSerial))
         End Get
         Set(ByVal value As String)
             ' Writing goes through EncodeSerial, so a serial that is too short, too long or
             ' off-pattern raises DetailedResolverException.
-            WriteField(StringResources.ReadString(5962), EmbeddedData.ReadInt32(3276), EmbeddedData.ReadInt32(3280), New EpcTag2.ValueParser(AddressOf EncodeSerial), value)
+            SetField(StringResources.ReadString(5962), EmbeddedData.ReadInt32(3276), EmbeddedData.ReadInt32(3280), New EpcTag2.ValueParser(AddressOf EncodeSerial), value)
         End Set
     End Property
 
@@ -386,7 +386,7 @@ Friend NotInheritable Class PlacardIdentifier
             result = IsBitsValid(StringResources.ReadString(5297), EmbeddedData.ReadInt32(3420), EmbeddedData.ReadInt32(3424), ToUInt64Bits(EmbeddedData.ReadInt32(3428)), ToUInt64Bits(EmbeddedData.ReadInt32(3432)))
         End If
         If result Then
-            result = IsValidPayload(ReadField(StringResources.ReadString(5962), EmbeddedData.ReadInt32(3436), EmbeddedData.ReadInt32(3440)))
+            result = IsValidPayload(GetField(StringResources.ReadString(5962), EmbeddedData.ReadInt32(3436), EmbeddedData.ReadInt32(3440)))
         End If
         If result Then
             result = IsBitsValid(StringResources.ReadString(5316), EmbeddedData.ReadInt32(3444), EmbeddedData.ReadInt32(3448), ToUInt64Bits(EmbeddedData.ReadInt32(3452)), ToUInt64Bits(EmbeddedData.ReadInt32(3456)))

@@ -157,7 +157,7 @@ Friend MustInherit Class ProtocolMessage
 		Dim version As Byte
 		Dim header, typeCode As UShort
 		Dim commandValue As Byte
-		Dim available As Long = reader.Remaining
+		Dim available As Long = reader.RemainingBytes
 		' The remaining byte count is taken before the header is consumed, so the size check
 		' below compares against the whole message, header included.
 		If available < EmbeddedData.ReadInt32(5300) Then
@@ -216,7 +216,7 @@ Friend MustInherit Class ProtocolMessage
 	''' the position, so the same bytes can then be read by a message's ReadFrom.
 	''' </summary>
 	Protected Friend Shared Sub ReadHeaderFields(ByVal reader As BigEndianReader, ByRef version As Byte, ByRef cmd As Byte, ByRef typeCode As UShort, ByRef msgLength As UInteger, ByRef msgId As UInteger)
-		If reader.Remaining < EmbeddedData.ReadInt32(5372) Then
+		If reader.RemainingBytes < EmbeddedData.ReadInt32(5372) Then
 			Throw New Exception(StringResources.ReadString(10300))
 		End If
 		Dim header As UShort

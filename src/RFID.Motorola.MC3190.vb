@@ -13,7 +13,7 @@ Imports System.Xml
 ''' Capabilities parameter. The body is a 32-bit capacity followed by one flag byte that packs
 ''' five capability bits and an extension field.
 ''' </summary>
-Friend NotInheritable Class C1G2LlrpCapabilities
+Friend NotInheritable Class MotoC1G2LlrpCapabilities
 	Inherits CommandMessage
 
 	Protected Friend Const TypeName As String = "MotoC1G2LLRPCapabilities"

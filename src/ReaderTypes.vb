@@ -395,6 +395,7 @@ Public Enum ResetMode As Integer
     ResetNone = 0
     ResetSoft = 1
     ResetHard = 2
+    NoEncryption = 3
 End Enum
 
 Friend Enum ChecksumMode As Byte

@@ -285,6 +285,13 @@ Partial Friend NotInheritable Class RfidReader
             Next
         End Sub
 
+        ''' <summary>
+        ''' The value for a table key: the inverse of the key mapping in Nearest(Integer).
+        ''' </summary>
+        Public Function Channel(ByVal key As UShort) As Integer
+            Return EmbeddedData.ReadInt32(1680) + key
+        End Function
+
         Public Function GetIndex(ByVal channelValue As Integer) As UShort
             ' Snaps first, then does the exact lookup. The fallback is therefore returned only
             ' when Nearest yields a key the table does not hold, as when the table is too small to
@@ -887,7 +894,7 @@ Partial Friend NotInheritable Class RfidReader
             Me._client.Disconnect()
         End If
 
-        Return Me._client.Connect(readerAddress)
+        Return Me._client.ConnectAndWait(readerAddress)
     End Function
 
     Private Sub Disconnect()
@@ -1085,7 +1092,7 @@ Partial Friend NotInheritable Class RfidReader
 
         ' Success requires a SetReaderConfigResponse whose status code equals the embedded success
         ' value. An error message or a missing reply is logged and counts as failure.
-        Dim sent As Boolean = Me._client.TrySendMessage(Of ProtocolMessage)(CType(configMessage, ProtocolMessage), response, errorMessage)
+        Dim sent As Boolean = Me._client.SendRequest(Of ProtocolMessage)(CType(configMessage, ProtocolMessage), response, errorMessage)
         Dim bResult As Boolean = False
         If Not (response Is Nothing) Then
             Dim configResponse = TryCast(response, SetReaderConfigResponse)

@@ -118,15 +118,15 @@ Imports System.Text.RegularExpressions
 
     Public Property Filter4() As Byte
         Get
-            Return CByte(GetFieldValue(StringResources.ReadString(4469), EmbeddedData.ReadInt32(14080), EmbeddedData.ReadInt32(14084), CULng(EmbeddedData.ReadInt32(14088)), CULng(EmbeddedData.ReadInt32(14092))))
+            Return CByte(GetField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(14080), EmbeddedData.ReadInt32(14084), CULng(EmbeddedData.ReadInt32(14088)), CULng(EmbeddedData.ReadInt32(14092))))
         End Get
         Set(ByVal value As Byte)
-            SetFieldValue(StringResources.ReadString(4469), EmbeddedData.ReadInt32(14096), EmbeddedData.ReadInt32(14100), CULng(EmbeddedData.ReadInt32(14104)), CULng(EmbeddedData.ReadInt32(14108)), CULng(value))
+            SetField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(14096), EmbeddedData.ReadInt32(14100), CULng(EmbeddedData.ReadInt32(14104)), CULng(EmbeddedData.ReadInt32(14108)), CULng(value))
         End Set
     End Property
     Public Property Partition18() As Byte
         Get
-            Return CByte(GetFieldValue(StringResources.ReadString(26546), EmbeddedData.ReadInt32(14112), EmbeddedData.ReadInt32(14116), CULng(EmbeddedData.ReadInt32(14120)), CULng(EmbeddedData.ReadInt32(14124))))
+            Return CByte(GetField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(14112), EmbeddedData.ReadInt32(14116), CULng(EmbeddedData.ReadInt32(14120)), CULng(EmbeddedData.ReadInt32(14124))))
         End Get
         Protected Set(ByVal value As Byte)
             ' Writing the same partition again is a no-op and keeps the existing prefix and
@@ -138,7 +138,7 @@ Imports System.Text.RegularExpressions
                 CompanyPrefix = CULng(EmbeddedData.ReadInt32(14128))
                 ItemReference = CULng(EmbeddedData.ReadInt32(14132))
 
-                SetFieldValue(StringResources.ReadString(26546), EmbeddedData.ReadInt32(14136), EmbeddedData.ReadInt32(14140), CULng(EmbeddedData.ReadInt32(14144)), CULng(EmbeddedData.ReadInt32(14148)), CULng(value))
+                SetField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(14136), EmbeddedData.ReadInt32(14140), CULng(EmbeddedData.ReadInt32(14144)), CULng(EmbeddedData.ReadInt32(14148)), CULng(value))
             End If
         End Set
     End Property
@@ -148,10 +148,10 @@ Imports System.Text.RegularExpressions
             ' The prefix width shrinks as CompanyPrefixDigits grows, so this getter gives a
             ' different result after a partition change.
             Dim localLength As Integer = EmbeddedData.ReadInt32(14156) - CompanyPrefixDigits
-            Return GetFieldValue(StringResources.ReadString(26577), localOffset, localLength, CULng(EmbeddedData.ReadInt32(14160)), CompanyPrefixLimit)
+            Return GetField(StringResources.ReadString(26577), localOffset, localLength, CULng(EmbeddedData.ReadInt32(14160)), CompanyPrefixLimit)
         End Get
         Set(ByVal value As ULong)
-            SetFieldValue(StringResources.ReadString(26577), EmbeddedData.ReadInt32(14164), EmbeddedData.ReadInt32(14168) - CompanyPrefixDigits, CULng(EmbeddedData.ReadInt32(14172)), CompanyPrefixLimit, value)
+            SetField(StringResources.ReadString(26577), EmbeddedData.ReadInt32(14164), EmbeddedData.ReadInt32(14168) - CompanyPrefixDigits, CULng(EmbeddedData.ReadInt32(14172)), CompanyPrefixLimit, value)
         End Set
     End Property
     Public Property ItemReference() As ULong
@@ -159,18 +159,18 @@ Imports System.Text.RegularExpressions
             ' The reference starts where the prefix ends, so its offset moves with the partition
             ' too.
             Dim localPosition As Integer = EmbeddedData.ReadInt32(14176) - CompanyPrefixDigits
-            Return GetFieldValue(StringResources.ReadString(30288), localPosition, EmbeddedData.ReadInt32(14180), CULng(EmbeddedData.ReadInt32(14184)), ItemReferenceLimit)
+            Return GetField(StringResources.ReadString(30288), localPosition, EmbeddedData.ReadInt32(14180), CULng(EmbeddedData.ReadInt32(14184)), ItemReferenceLimit)
         End Get
         Set(ByVal Value As ULong)
-            SetFieldValue(StringResources.ReadString(30288), EmbeddedData.ReadInt32(14188) - CompanyPrefixDigits, EmbeddedData.ReadInt32(14192), CULng(EmbeddedData.ReadInt32(14196)), ItemReferenceLimit, Value)
+            SetField(StringResources.ReadString(30288), EmbeddedData.ReadInt32(14188) - CompanyPrefixDigits, EmbeddedData.ReadInt32(14192), CULng(EmbeddedData.ReadInt32(14196)), ItemReferenceLimit, Value)
         End Set
     End Property
     Public Property SerialNumber() As ULong
         Get
-            Return GetFieldValue(StringResources.ReadString(30325), EmbeddedData.ReadInt32(14200), EmbeddedData.ReadInt32(14204), CULng(EmbeddedData.ReadInt32(14208)), CULng(EmbeddedData.ReadInt64(14212)))
+            Return GetField(StringResources.ReadString(30325), EmbeddedData.ReadInt32(14200), EmbeddedData.ReadInt32(14204), CULng(EmbeddedData.ReadInt32(14208)), CULng(EmbeddedData.ReadInt64(14212)))
         End Get
         Set(ByVal value As ULong)
-            SetFieldValue(StringResources.ReadString(30325), EmbeddedData.ReadInt32(14220), EmbeddedData.ReadInt32(14224), CULng(EmbeddedData.ReadInt32(14228)), CULng(EmbeddedData.ReadInt64(14232)), value)
+            SetField(StringResources.ReadString(30325), EmbeddedData.ReadInt32(14220), EmbeddedData.ReadInt32(14224), CULng(EmbeddedData.ReadInt32(14228)), CULng(EmbeddedData.ReadInt64(14232)), value)
         End Set
     End Property
 

@@ -160,12 +160,12 @@ Friend NotInheritable Class SglnEpc
 	''' </summary>
 	Public Property Filter10() As Byte
 		Get
-			Return CByte(Me.cbdc7e6a354851e15bdcfa26547bb7266(StringResources.ReadString(4469), _
+			Return CByte(Me.GetField(StringResources.ReadString(4469), _
 			  EmbeddedData.ReadInt32(13636), EmbeddedData.ReadInt32(13640), _
 			  CULng(EmbeddedData.ReadInt32(13644)), CULng(EmbeddedData.ReadInt32(13648))))
 		End Get
 		Set(ByVal Value As Byte)
-			Me.c70e4e63f1139184b82dd6b6d7a033d21(StringResources.ReadString(4469), _
+			Me.SetField(StringResources.ReadString(4469), _
 			  EmbeddedData.ReadInt32(13652), EmbeddedData.ReadInt32(13656), _
 			  CULng(EmbeddedData.ReadInt32(13660)), CULng(EmbeddedData.ReadInt32(13664)), CULng(Value))
 		End Set
@@ -176,7 +176,7 @@ Friend NotInheritable Class SglnEpc
 	''' </summary>
 	Public Property Partition23() As Byte
 		Get
-			Return CByte(Me.cbdc7e6a354851e15bdcfa26547bb7266(StringResources.ReadString(26546), _
+			Return CByte(Me.GetField(StringResources.ReadString(26546), _
 			  EmbeddedData.ReadInt32(13668), EmbeddedData.ReadInt32(13672), _
 			  CULng(EmbeddedData.ReadInt32(13676)), CULng(EmbeddedData.ReadInt32(13680))))
 		End Get
@@ -189,7 +189,7 @@ Friend NotInheritable Class SglnEpc
 			If Value <> Partition23 Then
 				CompanyPrefix = CULng(EmbeddedData.ReadInt32(13684))
 				LocationReference = CULng(EmbeddedData.ReadInt32(13688))
-				Me.c70e4e63f1139184b82dd6b6d7a033d21(StringResources.ReadString(26546), _
+				Me.SetField(StringResources.ReadString(26546), _
 				  EmbeddedData.ReadInt32(13692), EmbeddedData.ReadInt32(13696), _
 				  CULng(EmbeddedData.ReadInt32(13700)), CULng(EmbeddedData.ReadInt32(13704)), CULng(Value))
 			End If
@@ -201,12 +201,12 @@ Friend NotInheritable Class SglnEpc
 	''' </summary>
 	Public Property CompanyPrefix() As ULong
 		Get
-			Return Me.cbdc7e6a354851e15bdcfa26547bb7266(StringResources.ReadString(26577), _
+			Return Me.GetField(StringResources.ReadString(26577), _
 			  EmbeddedData.ReadInt32(13708), EmbeddedData.ReadInt32(13712) - CompanyPrefixBits, _
 			  CULng(EmbeddedData.ReadInt32(13716)), CompanyPrefixLimit)
 		End Get
 		Set(ByVal Value As ULong)
-			Me.c70e4e63f1139184b82dd6b6d7a033d21(StringResources.ReadString(26577), _
+			Me.SetField(StringResources.ReadString(26577), _
 			  EmbeddedData.ReadInt32(13720), EmbeddedData.ReadInt32(13724) - CompanyPrefixBits, _
 			  CULng(EmbeddedData.ReadInt32(13728)), CompanyPrefixLimit, Value)
 		End Set
@@ -219,12 +219,12 @@ Friend NotInheritable Class SglnEpc
 		Get
 			' The Location Reference starts where the Company Prefix ends, so its bounds move
 			' whenever CompanyPrefixBits changes with the partition.
-			Return Me.cbdc7e6a354851e15bdcfa26547bb7266(StringResources.ReadString(30288), _
+			Return Me.GetField(StringResources.ReadString(30288), _
 			  EmbeddedData.ReadInt32(13732) - CompanyPrefixBits, EmbeddedData.ReadInt32(13736), _
 			  CULng(EmbeddedData.ReadInt32(13740)), LocationLimit)
 		End Get
 		Set(ByVal Value As ULong)
-			Me.c70e4e63f1139184b82dd6b6d7a033d21(StringResources.ReadString(30288), _
+			Me.SetField(StringResources.ReadString(30288), _
 			  EmbeddedData.ReadInt32(13744) - CompanyPrefixBits, EmbeddedData.ReadInt32(13748), _
 			  CULng(EmbeddedData.ReadInt32(13752)), LocationLimit, Value)
 		End Set
@@ -235,12 +235,12 @@ Friend NotInheritable Class SglnEpc
 	''' </summary>
 	Public Property Extension() As String
 		Get
-			Return Me.cbdc7e6a354851e15bdcfa26547bb7266(StringResources.ReadString(30325), _
+			Return Me.GetField(StringResources.ReadString(30325), _
 			  EmbeddedData.ReadInt32(13756), EmbeddedData.ReadInt32(13760), EmbeddedData.ReadInt32(13764), _
 			  New EpcTag2.BytesFormatter(AddressOf FromBinary))
 		End Get
 		Set(ByVal Value As String)
-			Me.c70e4e63f1139184b82dd6b6d7a033d21(StringResources.ReadString(30325), _
+			Me.SetField(StringResources.ReadString(30325), _
 			  EmbeddedData.ReadInt32(13768), EmbeddedData.ReadInt32(13772), EmbeddedData.ReadInt32(13776), _
 			  New EpcTag2.BytesParser(AddressOf ToBinary), Value)
 		End Set

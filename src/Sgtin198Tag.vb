@@ -107,16 +107,16 @@ Friend NotInheritable Class Sgtin198Tag
 #Region "Tag fields"
     Public Property Filter7() As Byte
         Get
-            Return CByte(Me.GetFieldValue(StringResources.ReadString(4469), EmbeddedData.ReadInt32(14516), EmbeddedData.ReadInt32(14520), CULng(EmbeddedData.ReadInt32(14524)), CULng(EmbeddedData.ReadInt32(14528))))
+            Return CByte(Me.GetField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(14516), EmbeddedData.ReadInt32(14520), CULng(EmbeddedData.ReadInt32(14524)), CULng(EmbeddedData.ReadInt32(14528))))
         End Get
         Set(ByVal value As Byte)
-            SetFieldValue(StringResources.ReadString(4469), EmbeddedData.ReadInt32(14532), EmbeddedData.ReadInt32(14536), CULng(EmbeddedData.ReadInt32(14540)), CULng(EmbeddedData.ReadInt32(14544)), value)
+            SetField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(14532), EmbeddedData.ReadInt32(14536), CULng(EmbeddedData.ReadInt32(14540)), CULng(EmbeddedData.ReadInt32(14544)), value)
         End Set
     End Property
 
     Public Property Partition20() As Byte
         Get
-            Return CByte(Me.GetFieldValue(StringResources.ReadString(26546), EmbeddedData.ReadInt32(14548), EmbeddedData.ReadInt32(14552), CULng(EmbeddedData.ReadInt32(14556)), CULng(EmbeddedData.ReadInt32(14560))))
+            Return CByte(Me.GetField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(14548), EmbeddedData.ReadInt32(14552), CULng(EmbeddedData.ReadInt32(14556)), CULng(EmbeddedData.ReadInt32(14560))))
         End Get
         Protected Set(ByVal value As Byte)
             ' Company prefix and item reference are zeroed under the old layout before the
@@ -126,7 +126,7 @@ Friend NotInheritable Class Sgtin198Tag
             If value <> Partition20 Then
                 CompanyPrefix = CULng(EmbeddedData.ReadInt32(14564))
                 ItemReference = CULng(EmbeddedData.ReadInt32(14568))
-                Me.SetFieldValue(StringResources.ReadString(26546), EmbeddedData.ReadInt32(14572), EmbeddedData.ReadInt32(14576), CULng(EmbeddedData.ReadInt32(14580)), CULng(EmbeddedData.ReadInt32(14584)), value)
+                Me.SetField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(14572), EmbeddedData.ReadInt32(14576), CULng(EmbeddedData.ReadInt32(14580)), CULng(EmbeddedData.ReadInt32(14584)), value)
             End If
         End Set
     End Property
@@ -135,10 +135,10 @@ Friend NotInheritable Class Sgtin198Tag
         Get
             ' The field boundary moves with CompanyPrefixBits, so this value only has meaning
             ' together with Partition20.
-            Return Me.GetFieldValue(StringResources.ReadString(26577), EmbeddedData.ReadInt32(14588), EmbeddedData.ReadInt32(14592) - CompanyPrefixBits, CULng(EmbeddedData.ReadInt32(14596)), MaxCompanyPrefix)
+            Return Me.GetField(StringResources.ReadString(26577), EmbeddedData.ReadInt32(14588), EmbeddedData.ReadInt32(14592) - CompanyPrefixBits, CULng(EmbeddedData.ReadInt32(14596)), MaxCompanyPrefix)
         End Get
         Set(ByVal value As ULong)
-            SetFieldValue(StringResources.ReadString(26577), EmbeddedData.ReadInt32(14600), EmbeddedData.ReadInt32(14604) - CompanyPrefixBits, CULng(EmbeddedData.ReadInt32(14608)), MaxCompanyPrefix, value)
+            SetField(StringResources.ReadString(26577), EmbeddedData.ReadInt32(14600), EmbeddedData.ReadInt32(14604) - CompanyPrefixBits, CULng(EmbeddedData.ReadInt32(14608)), MaxCompanyPrefix, value)
         End Set
     End Property
 
@@ -146,10 +146,10 @@ Friend NotInheritable Class Sgtin198Tag
         Get
             ' Item reference starts where the company prefix ends, so both fields move when
             ' the partition changes.
-            Return Me.GetFieldValue(StringResources.ReadString(31172), EmbeddedData.ReadInt32(14612) - CompanyPrefixBits, EmbeddedData.ReadInt32(14616), CULng(EmbeddedData.ReadInt32(14620)), MaxItemReference)
+            Return Me.GetField(StringResources.ReadString(31172), EmbeddedData.ReadInt32(14612) - CompanyPrefixBits, EmbeddedData.ReadInt32(14616), CULng(EmbeddedData.ReadInt32(14620)), MaxItemReference)
         End Get
         Set(ByVal value As ULong)
-            Me.SetFieldValue(StringResources.ReadString(31172), EmbeddedData.ReadInt32(14624) - CompanyPrefixBits, EmbeddedData.ReadInt32(14628), CULng(EmbeddedData.ReadInt32(14632)), MaxItemReference, value)
+            Me.SetField(StringResources.ReadString(31172), EmbeddedData.ReadInt32(14624) - CompanyPrefixBits, EmbeddedData.ReadInt32(14628), CULng(EmbeddedData.ReadInt32(14632)), MaxItemReference, value)
         End Set
     End Property
 
@@ -157,12 +157,12 @@ Friend NotInheritable Class Sgtin198Tag
         Get
             ' Reading goes through DecodeBytes, so a tag holding an invalid serial throws here
             ' instead of returning text.
-            Return GetFieldValue(StringResources.ReadString(2690), EmbeddedData.ReadInt32(14636), EmbeddedData.ReadInt32(14640), EmbeddedData.ReadInt32(14644), New EpcTag2.BytesFormatter(AddressOf DecodeBytes))
+            Return GetField(StringResources.ReadString(2690), EmbeddedData.ReadInt32(14636), EmbeddedData.ReadInt32(14640), EmbeddedData.ReadInt32(14644), New EpcTag2.BytesFormatter(AddressOf DecodeBytes))
         End Get
         Set(ByVal value As String)
             ' Writing goes through EncodeString, which trims, validates and pads the serial to
             ' its fixed field width.
-            Me.SetFieldValue(StringResources.ReadString(2690), EmbeddedData.ReadInt32(14648), EmbeddedData.ReadInt32(14652), EmbeddedData.ReadInt32(14656), New EpcTag2.BytesParser(AddressOf EncodeString), value)
+            Me.SetField(StringResources.ReadString(2690), EmbeddedData.ReadInt32(14648), EmbeddedData.ReadInt32(14652), EmbeddedData.ReadInt32(14656), New EpcTag2.BytesParser(AddressOf EncodeString), value)
         End Set
     End Property
 

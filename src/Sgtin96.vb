@@ -163,16 +163,16 @@ Friend NotInheritable Class Sgtin96
 
     Public Property Filter8() As Byte
         Get
-            Return CByte(GetBitField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(14956), EmbeddedData.ReadInt32(14960), CULng(EmbeddedData.ReadInt32(14964)), CULng(EmbeddedData.ReadInt32(14968))))
+            Return CByte(GetField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(14956), EmbeddedData.ReadInt32(14960), CULng(EmbeddedData.ReadInt32(14964)), CULng(EmbeddedData.ReadInt32(14968))))
         End Get
         Set(ByVal value As Byte)
-            SetBitField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(14972), EmbeddedData.ReadInt32(14976), CULng(EmbeddedData.ReadInt32(14980)), CULng(EmbeddedData.ReadInt32(14984)), value)
+            SetField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(14972), EmbeddedData.ReadInt32(14976), CULng(EmbeddedData.ReadInt32(14980)), CULng(EmbeddedData.ReadInt32(14984)), value)
         End Set
     End Property
 
     Public Property Partition21() As Byte
         Get
-            Return CByte(GetBitField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(14988), EmbeddedData.ReadInt32(14992), CULng(EmbeddedData.ReadInt32(14996)), CULng(EmbeddedData.ReadInt32(15000))))
+            Return CByte(GetField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(14988), EmbeddedData.ReadInt32(14992), CULng(EmbeddedData.ReadInt32(14996)), CULng(EmbeddedData.ReadInt32(15000))))
         End Get
         Protected Set(ByVal value As Byte)
             ' Company prefix and item reference change bit width with the partition, so they
@@ -183,7 +183,7 @@ Friend NotInheritable Class Sgtin96
                 'reset company prefix and item reference
                 CompanyPrefix = CULng(EmbeddedData.ReadInt32(15004))
                 ItemReference = CULng(EmbeddedData.ReadInt32(15008))
-                SetBitField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(15012), EmbeddedData.ReadInt32(15016), CULng(EmbeddedData.ReadInt32(15020)), CULng(EmbeddedData.ReadInt32(15024)), value)
+                SetField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(15012), EmbeddedData.ReadInt32(15016), CULng(EmbeddedData.ReadInt32(15020)), CULng(EmbeddedData.ReadInt32(15024)), value)
             End If
         End Set
     End Property
@@ -192,12 +192,12 @@ Friend NotInheritable Class Sgtin96
         Get
             ' The field boundary is shifted by CompanyPrefixBits, so where the prefix sits in
             ' the tag depends on the current Partition21.
-            Return GetBitField(StringResources.ReadString(26577), _
+            Return GetField(StringResources.ReadString(26577), _
                                EmbeddedData.ReadInt32(15028), EmbeddedData.ReadInt32(15032) - CompanyPrefixBits, CULng(EmbeddedData.ReadInt32(15036)), MaxCompanyPrefix)
         End Get
         Set(ByVal value As ULong)
 
-            SetBitField(StringResources.ReadString(26577), _
+            SetField(StringResources.ReadString(26577), _
                         EmbeddedData.ReadInt32(15040), EmbeddedData.ReadInt32(15044) - CompanyPrefixBits, CULng(EmbeddedData.ReadInt32(15048)), MaxCompanyPrefix, value)
 
         End Set
@@ -207,19 +207,19 @@ Friend NotInheritable Class Sgtin96
         Get
             ' The item reference boundary moves with CompanyPrefixBits as well, so prefix and
             ' item reference split one shared span.
-            Return GetBitField(StringResources.ReadString(31172), EmbeddedData.ReadInt32(15052) - CompanyPrefixBits, EmbeddedData.ReadInt32(15056), CULng(EmbeddedData.ReadInt32(15060)), MaxItemReference)
+            Return GetField(StringResources.ReadString(31172), EmbeddedData.ReadInt32(15052) - CompanyPrefixBits, EmbeddedData.ReadInt32(15056), CULng(EmbeddedData.ReadInt32(15060)), MaxItemReference)
         End Get
         Set(ByVal value As ULong)
-            SetBitField(StringResources.ReadString(31172), EmbeddedData.ReadInt32(15064) - CompanyPrefixBits, EmbeddedData.ReadInt32(15068), CULng(EmbeddedData.ReadInt32(15072)), MaxItemReference, value)
+            SetField(StringResources.ReadString(31172), EmbeddedData.ReadInt32(15064) - CompanyPrefixBits, EmbeddedData.ReadInt32(15068), CULng(EmbeddedData.ReadInt32(15072)), MaxItemReference, value)
         End Set
     End Property
 
     Public Property SerialNumber() As ULong
         Get
-            Return GetBitField(StringResources.ReadString(2690), EmbeddedData.ReadInt32(15076), EmbeddedData.ReadInt32(15080), CULng(EmbeddedData.ReadInt32(15084)), CULng(EmbeddedData.ReadInt64(15088)))
+            Return GetField(StringResources.ReadString(2690), EmbeddedData.ReadInt32(15076), EmbeddedData.ReadInt32(15080), CULng(EmbeddedData.ReadInt32(15084)), CULng(EmbeddedData.ReadInt64(15088)))
         End Get
         Set(ByVal value As ULong)
-            SetBitField(StringResources.ReadString(2690), EmbeddedData.ReadInt32(15096), EmbeddedData.ReadInt32(15100), CULng(EmbeddedData.ReadInt32(15104)), CULng(EmbeddedData.ReadInt64(15108)), value)
+            SetField(StringResources.ReadString(2690), EmbeddedData.ReadInt32(15096), EmbeddedData.ReadInt32(15100), CULng(EmbeddedData.ReadInt32(15104)), CULng(EmbeddedData.ReadInt64(15108)), value)
         End Set
     End Property
 

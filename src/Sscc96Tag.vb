@@ -181,11 +181,11 @@ Friend NotInheritable Class Sscc96Tag
         Get
             ' The filter sits at a fixed position, so reading or writing it does not depend on
             ' the partition.
-            Return CByte(Me.GetFieldValue(StringResources.ReadString(4469), EmbeddedData.ReadInt32(15400), EmbeddedData.ReadInt32(15404), _
+            Return CByte(Me.GetField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(15400), EmbeddedData.ReadInt32(15404), _
                     CULng(EmbeddedData.ReadInt32(15408)), CULng(EmbeddedData.ReadInt32(15412))))
         End Get
         Set(ByVal value As Byte)
-            Me.SetFieldValue(StringResources.ReadString(4469), EmbeddedData.ReadInt32(15416), EmbeddedData.ReadInt32(15420), _
+            Me.SetField(StringResources.ReadString(4469), EmbeddedData.ReadInt32(15416), EmbeddedData.ReadInt32(15420), _
                     CULng(EmbeddedData.ReadInt32(15424)), CULng(EmbeddedData.ReadInt32(15428)), value)
         End Set
     End Property
@@ -199,7 +199,7 @@ Friend NotInheritable Class Sscc96Tag
     ''' </remarks>
     Public Property Partition17() As Byte
         Get
-            Return CByte(Me.GetFieldValue(StringResources.ReadString(26546), EmbeddedData.ReadInt32(15432), EmbeddedData.ReadInt32(15436), _
+            Return CByte(Me.GetField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(15432), EmbeddedData.ReadInt32(15436), _
                     CULng(EmbeddedData.ReadInt32(15440)), CULng(EmbeddedData.ReadInt32(15444))))
         End Get
         Protected Set(ByVal value As Byte)
@@ -216,7 +216,7 @@ Friend NotInheritable Class Sscc96Tag
             ' The partition is written last. From here on, CompanyPrefixBits and
             ' SerialMaxValue follow the new value, and every partition-dependent getter reads
             ' the fields at their new positions.
-            Me.SetFieldValue(StringResources.ReadString(26546), EmbeddedData.ReadInt32(15456), EmbeddedData.ReadInt32(15460), _
+            Me.SetField(StringResources.ReadString(26546), EmbeddedData.ReadInt32(15456), EmbeddedData.ReadInt32(15460), _
                     CULng(EmbeddedData.ReadInt32(15464)), CULng(EmbeddedData.ReadInt32(15468)), value)
         End Set
     End Property
@@ -229,12 +229,12 @@ Friend NotInheritable Class Sscc96Tag
             ' The start of the prefix depends on CompanyPrefixBits, which reads the partition
             ' on every call. An invalid stored partition makes this getter throw
             ' OffsetResolverException.
-            Return Me.GetFieldValue(StringResources.ReadString(26577), EmbeddedData.ReadInt32(15472), _
+            Return Me.GetField(StringResources.ReadString(26577), EmbeddedData.ReadInt32(15472), _
                     EmbeddedData.ReadInt32(15476) - CompanyPrefixBits, _
                     CULng(EmbeddedData.ReadInt32(15480)), CompanyPrefixMaxValue)
         End Get
         Set(ByVal value As ULong)
-            Me.SetFieldValue(StringResources.ReadString(26577), EmbeddedData.ReadInt32(15484), _
+            Me.SetField(StringResources.ReadString(26577), EmbeddedData.ReadInt32(15484), _
                     EmbeddedData.ReadInt32(15488) - CompanyPrefixBits, CULng(EmbeddedData.ReadInt32(15492)), CompanyPrefixMaxValue, value)
         End Set
     End Property
@@ -246,11 +246,11 @@ Friend NotInheritable Class Sscc96Tag
         Get
             ' The serial's position also moves with CompanyPrefixBits, so the prefix and
             ' serial stay next to each other whatever the partition is.
-            Return Me.GetFieldValue(StringResources.ReadString(2690), EmbeddedData.ReadInt32(15496) - CompanyPrefixBits, _
+            Return Me.GetField(StringResources.ReadString(2690), EmbeddedData.ReadInt32(15496) - CompanyPrefixBits, _
                     EmbeddedData.ReadInt32(15500), CULng(EmbeddedData.ReadInt32(15504)), SerialMaxValue)
         End Get
         Set(ByVal value As ULong)
-            Me.SetFieldValue(StringResources.ReadString(2690), EmbeddedData.ReadInt32(15508) - CompanyPrefixBits, _
+            Me.SetField(StringResources.ReadString(2690), EmbeddedData.ReadInt32(15508) - CompanyPrefixBits, _
                     EmbeddedData.ReadInt32(15512), CULng(EmbeddedData.ReadInt32(15516)), SerialMaxValue, value)
         End Set
     End Property
@@ -262,10 +262,10 @@ Friend NotInheritable Class Sscc96Tag
         Get
             ' The raw section uses fixed positions and bounds that do not depend on the
             ' partition.
-            Return Me.GetFieldValue(StringResources.ReadString(29700), EmbeddedData.ReadInt32(15520), EmbeddedData.ReadInt32(15524), CULng(EmbeddedData.ReadInt32(15528)), CULng(EmbeddedData.ReadInt32(15532)))
+            Return Me.GetField(StringResources.ReadString(29700), EmbeddedData.ReadInt32(15520), EmbeddedData.ReadInt32(15524), CULng(EmbeddedData.ReadInt32(15528)), CULng(EmbeddedData.ReadInt32(15532)))
         End Get
         Protected Set(ByVal value As ULong)
-            Me.SetFieldValue(StringResources.ReadString(29700), EmbeddedData.ReadInt32(15536), EmbeddedData.ReadInt32(15540), CULng(EmbeddedData.ReadInt32(15544)), CULng(EmbeddedData.ReadInt32(15548)), value)
+            Me.SetField(StringResources.ReadString(29700), EmbeddedData.ReadInt32(15536), EmbeddedData.ReadInt32(15540), CULng(EmbeddedData.ReadInt32(15544)), CULng(EmbeddedData.ReadInt32(15548)), value)
         End Set
     End Property
 
