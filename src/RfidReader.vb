@@ -681,7 +681,7 @@ Partial Friend NotInheritable Class RfidReader
     Public Function WaitForRead(Optional ByVal timeout As Integer = 1500) As Boolean
         Dim bResult As Boolean = False
 
-        Me.QueueReadTagStart()
+        Me._queue.Enqueue(New ReaderMessage(ReaderCommand.InventoryStop))
 
         ' A successful wait resets the event, so each Set satisfies exactly one wait.
         If Me._readCompleted.WaitOne(timeout, False) Then ' Find Rfid tags and wait for finnish

@@ -70,7 +70,7 @@ Namespace Global.RenleTro
 
 			If connected Then
 
-				connector.QueueAbort(EmbeddedData.ReadInt32(1868))
+				connector.QueueInventoryStart()
 
 			Else
 
