@@ -103,10 +103,7 @@ Friend NotInheritable Class ArrayUtil
     End Sub
 
     Friend Shared Function CloneBytes(ByVal data As Byte()) As Byte()
-        If data Is Nothing Then
-            Return Nothing
-        End If
-        Return CType(data.Clone(), Byte())
+        Return ArrayOps.DuplicateArray(data)
     End Function
 
     Friend Shared Function CopyBytes(ByVal data As Byte()) As Byte()

@@ -43,16 +43,6 @@ Friend Enum LockResultCode As Byte
     Nonspecific_Reader_Error = 4
 End Enum
 
-Friend Enum BlockEraseResultCode As Byte
-    Success = 0
-    Tag_Memory_Overrun_Error = 1
-    Tag_Memory_Locked_Error = 2
-    Insufficient_Power = 3
-    Nonspecific_Tag_Error = 4
-    No_Response_From_Tag = 5
-    Nonspecific_Reader_Error = 6
-End Enum
-
 Friend Enum LockDataField As Byte
     Kill_Password = 0
     Access_Password = 1
