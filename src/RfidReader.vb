@@ -26,6 +26,7 @@ Partial Friend NotInheritable Class RfidReader
         MessageFactory2.RegisterMessageTypes()
         MessageFactory.Register()
         DefaultRecordFactory.Register()
+        EmployeeRecordFactory.Register()
         ParameterFactory.Register()
     End Sub
 
