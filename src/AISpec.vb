@@ -64,7 +64,7 @@ Friend NotInheritable Class AiSpec
         ' Whatever the antenna list did not consume is handed to the custom-parameter reader,
         ' so the next parameter starts exactly at length.
         Dim rem_len As UShort = CUShort(length - CUShort(rdr.Position - StartPos))
-        CustomParameters = CollectionReader.ReadList(rdr, CLng(rem_len))
+        CustomParameters = CollectionReader.ReadElements(rdr, CLng(rem_len))
     End Sub
 
     Protected Overrides Sub WriteValue(ByVal wtr As PacketWriter)

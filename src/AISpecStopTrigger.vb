@@ -63,7 +63,7 @@ Friend NotInheritable Class AiSpecStopTrigger
         ' Example: length 9 minus the 5 bytes already read leaves 4 bytes of custom
         ' parameters. If more was consumed than length allows, the conversion throws.
         Dim rem_len As UShort = CUShort(length - CUShort(rdr.Position - StartPos))
-        CustomParameters = CollectionReader.ReadList(rdr, CLng(rem_len))
+        CustomParameters = CollectionReader.ReadElements(rdr, CLng(rem_len))
     End Sub
 
     Protected Overrides Sub WriteValue(ByVal wtr As PacketWriter)

@@ -130,7 +130,7 @@ Friend NotInheritable Class CryptoUtil
     End Sub
 
     Friend Shared Function ComputeHash(ByVal ncName As String, ByVal desiredHashLength As UInteger) As Byte()
-        If ArrayUtil.IsNullOrZeroLength(ncName) Then Return Nothing
+        If ArrayUtil.IsNullOrEmpty(ncName) Then Return Nothing
 
         Dim rawData As Byte() = System.Text.Encoding.UTF8.GetBytes(ncName)
         Return CryptoUtil.ComputeHash(rawData, desiredHashLength)

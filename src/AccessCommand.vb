@@ -42,7 +42,7 @@ Friend NotInheritable Class AccessCommand
         ' Nothing has been read since startPos, so remaining equals length and the whole value
         ' goes to the list reader.
         Dim remaining As UInt16 = CUShort(length - CUShort(reader.Position - startPos))
-        SubParameters = CollectionReader.ReadList(reader, remaining)
+        SubParameters = CollectionReader.ReadElements(reader, remaining)
     End Sub
 
     Protected Overrides Sub WriteValue(ByVal writer As PacketWriter)

@@ -73,7 +73,7 @@ Friend NotInheritable Class AccessSpec
         ' The fixed fields take 4 + 2 + 1 + 1 + 4 = 12 bytes. With length 20, the remaining 8
         ' bytes are child parameters.
         Dim parameterLength As UInt16 = CType((length - CType((reader.Position - startByte), UInt16)), UInt16)
-        Me.ChildParameters = CollectionReader.ReadParameters(reader, parameterLength)
+        Me.ChildParameters = CollectionReader.ReadElements(reader, parameterLength)
     End Sub
 
     Protected Overrides Sub WriteValue(ByVal writer As PacketWriter)

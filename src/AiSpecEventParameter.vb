@@ -59,7 +59,7 @@ Friend NotInheritable Class AiSpecEventParameter
         Me.SpecIndex = msg.ReadUInt16()
         ' The list gets whatever the fixed fields leave. For example, if nDataLength is 27 and the
         ' fixed fields take 1 + 4 + 2 = 7 bytes, then 20 bytes go to Details.
-        Details = CollectionReader.ReadList(msg, nDataLength - CUShort(msg.Position - nBytesRead))
+        Details = CollectionReader.ReadElements(msg, nDataLength - CUShort(msg.Position - nBytesRead))
     End Sub
 
     Protected Overrides Sub WriteValue(ByVal msg As PacketWriter)

@@ -27,18 +27,6 @@ Friend NotInheritable Class ArrayUtil
         Return data Is Nothing OrElse data.Length = 0
     End Function
 
-    Friend Shared Function IsEmpty(ByVal text As String) As Boolean
-        Return IsNullOrEmpty(text)
-    End Function
-
-    Friend Shared Function IsEmpty(ByVal data As Byte()) As Boolean
-        Return IsNullOrEmpty(data)
-    End Function
-
-    Friend Shared Function IsNullOrZeroLength(ByVal text As String) As Boolean
-        Return IsNullOrEmpty(text)
-    End Function
-
     ''' <summary>
     ''' True when count bytes of a from offsetA equal count bytes of b from offsetB. Stops at the
     ''' first difference.
@@ -53,14 +41,6 @@ Friend NotInheritable Class ArrayUtil
             End If
         Next
         Return True
-    End Function
-
-    Friend Shared Function ArraysEqual(ByVal a As Byte(), ByVal offsetA As Integer, ByVal b As Byte(), ByVal offsetB As Integer, ByVal count As Integer) As Boolean
-        Return CompareBytes(a, offsetA, b, offsetB, count)
-    End Function
-
-    Friend Shared Function AreEqual(ByVal a As Byte(), ByVal offsetA As Integer, ByVal b As Byte(), ByVal offsetB As Integer, ByVal count As Integer) As Boolean
-        Return CompareBytes(a, offsetA, b, offsetB, count)
     End Function
 
     ''' <summary>
@@ -104,10 +84,6 @@ Friend NotInheritable Class ArrayUtil
 
     Friend Shared Function CloneBytes(ByVal data As Byte()) As Byte()
         Return ArrayOps.DuplicateArray(data)
-    End Function
-
-    Friend Shared Function CopyBytes(ByVal data As Byte()) As Byte()
-        Return CloneBytes(data)
     End Function
 
     ''' <summary>

@@ -59,7 +59,7 @@ Friend NotInheritable Class C1G2Filter
         ' Whatever is left of the declared length belongs to the nested list. For example, a
         ' length of 10 minus 1 flags byte leaves 9 bytes for Parameters.
         Dim remaining As UShort = CUShort(length - CUShort(reader.Position - startPosition))
-        Parameters = CollectionReader.ReadList(reader, CLng(remaining))
+        Parameters = CollectionReader.ReadElements(reader, CLng(remaining))
     End Sub
 
     Protected Overrides Sub WriteValue(ByVal writer As PacketWriter)

@@ -45,7 +45,7 @@ Friend NotInheritable Class ClientRequestResponse
         ' Subtracts the bytes the two ids consumed. For example, a length of 20 minus 8 bytes of
         ' ids leaves 12 for the sub-parameters.
         Dim remaining As UInt16 = CUShort(length - CUShort(reader.Position - startPos))
-        SubParameters = CollectionReader.ReadList(reader, remaining)
+        SubParameters = CollectionReader.ReadElements(reader, remaining)
     End Sub
 
     Protected Overrides Sub WriteValue(ByVal writer As PacketWriter)

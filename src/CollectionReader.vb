@@ -35,22 +35,6 @@ Friend NotInheritable Class CollectionReader
         Return result
     End Function
 
-    Friend Shared Function ReadList(ByVal reader As BigEndianReader, ByVal length As Long) As List(Of ProtocolElement)
-        Return ReadElements(reader, length)
-    End Function
-
-    Friend Shared Function ReadParameters(ByVal reader As BigEndianReader, ByVal length As Long) As List(Of ProtocolElement)
-        Return ReadElements(reader, length)
-    End Function
-
-    Friend Shared Function ReadParameterList(ByVal reader As BigEndianReader, ByVal length As Long) As List(Of ProtocolElement)
-        Return ReadElements(reader, length)
-    End Function
-
-    Friend Shared Function ReadAll(ByVal reader As BigEndianReader, ByVal length As Long) As List(Of ProtocolElement)
-        Return ReadElements(reader, length)
-    End Function
-
     ''' <summary>
     ''' Reads one whole parameter, header included.
     ''' </summary>

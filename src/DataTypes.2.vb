@@ -112,7 +112,7 @@ Friend NotInheritable Class TagReportData
         Dim expectedLeftAfterParamDone As UShort =
         CUShort(length - CUShort(reader.Position - startPosition))
 
-        Me.Tags = CollectionReader.ReadAll(reader, CLng(expectedLeftAfterParamDone))
+        Me.Tags = CollectionReader.ReadElements(reader, CLng(expectedLeftAfterParamDone))
     End Sub
 
     Protected Overrides Sub WriteValue(ByVal writer As PacketWriter)

@@ -50,7 +50,7 @@ Friend NotInheritable Class GetReaderCapabilitiesResponse
         ' The parameters get whatever the status left of the body. For example, a 40-byte body
         ' whose status took 8 bytes leaves 32 bytes for the list.
         Dim remaining As UInt32 = bodyLength - CUInt(reader.Position - startPosition)
-        Parameters = CollectionReader.ReadList(reader, CLng(remaining))
+        Parameters = CollectionReader.ReadElements(reader, CLng(remaining))
     End Sub
 
     Protected Overrides Sub WriteBody(writer As PacketWriter)

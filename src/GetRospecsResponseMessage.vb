@@ -77,7 +77,7 @@ Friend NotInheritable Class GetRospecsResponseMessage
         ' list.
         Dim remaining As UInteger = (len - CUInt((reader.Position - startPosition)))
         ' ReadList is bounded by this byte count, so the status must be read before it.
-        Parameters = CollectionReader.ReadList(reader, _
+        Parameters = CollectionReader.ReadElements(reader, _
          remaining)
     End Sub
     ''' <summary>

@@ -58,7 +58,7 @@ Friend NotInheritable Class InventoryParameterSpec
         ' Whatever the fixed fields did not consume belongs to the children. With length 10,
         ' SpecId (2 bytes) and ProtocolId (1 byte) leave 7.
         Dim parameterLength As UInt16 = CType((length - CType((reader.Position - startByte), UInt16)), UInt16)
-        Me.ChildParameters = CollectionReader.ReadParameters(reader, parameterLength)
+        Me.ChildParameters = CollectionReader.ReadElements(reader, parameterLength)
     End Sub
 
     Protected Overrides Sub WriteValue(ByVal writer As PacketWriter)

@@ -204,7 +204,7 @@ Friend NotInheritable Class RoSpec
         ' fields, measured from startPosition. For example, with parameterLength 30, the 4+1+1
         ' bytes already read leave 24 bytes for ReadParameterList.
         Dim itemLength As UInt16 = CUShort(parameterLength - CUShort(lineReader.Position - startPosition))
-        Me.Parameters = CollectionReader.ReadParameterList(lineReader, CLng(itemLength))
+        Me.Parameters = CollectionReader.ReadElements(lineReader, CLng(itemLength))
     End Sub
 
     Protected Overrides Sub WriteValue(ByVal buffer As PacketWriter)
@@ -370,7 +370,7 @@ Friend NotInheritable Class RoSpecStartTrigger
         ' Only the one-byte TriggerType comes before the nested list. With parameterLength 10,
         ' itemLength is 9.
         Dim itemLength As UInt16 = CUShort(parameterLength - CUShort(lineReader.Position - startPosition))
-        Me.Parameters = CollectionReader.ReadParameterList(lineReader, CLng(itemLength))
+        Me.Parameters = CollectionReader.ReadElements(lineReader, CLng(itemLength))
     End Sub
 
     Protected Overrides Sub WriteValue(ByVal buffer As PacketWriter)
@@ -444,7 +444,7 @@ Friend NotInheritable Class PeriodicTriggerValue
         ' Offset and Period take 8 bytes, so with parameterLength 20 the nested list gets 12
         ' bytes.
         Dim itemLength As UInt16 = CUShort(parameterLength - CUShort(lineReader.Position - startPosition))
-        Me.Parameters = CollectionReader.ReadParameterList(lineReader, CLng(itemLength))
+        Me.Parameters = CollectionReader.ReadElements(lineReader, CLng(itemLength))
     End Sub
 
     ''' <summary>

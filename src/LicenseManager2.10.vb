@@ -227,9 +227,9 @@ Partial Public Class LicenseManager2
             valueList(EmbeddedData.ReadInt32(27727)) = ClientVersion
             Dim values As String() = valueList
             Dim response As String = SendRequest(StringResources.ReadString(44294), names, values)
-            If Not ArrayUtil.IsEmpty(response) Then
+            If Not ArrayUtil.IsNullOrEmpty(response) Then
                 response = Decrypt(response)
-                If Not ArrayUtil.IsEmpty(response) Then
+                If Not ArrayUtil.IsNullOrEmpty(response) Then
                     ' Boolean.Parse accepts only "True" or "False", in any case. Any other reply
                     ' throws FormatException, which is recorded in Errors.
                     Return Boolean.Parse(response)
@@ -258,9 +258,9 @@ Partial Public Class LicenseManager2
             valueList(EmbeddedData.ReadInt32(27767)) = ClientVersion
             Dim values As String() = valueList
             Dim response As String = SendRequest(StringResources.ReadString(44321), names, values)
-            If Not ArrayUtil.IsEmpty(response) Then
+            If Not ArrayUtil.IsNullOrEmpty(response) Then
                 response = Decrypt(response)
-                If Not ArrayUtil.IsEmpty(response) Then
+                If Not ArrayUtil.IsNullOrEmpty(response) Then
                     Return Boolean.Parse(response)
                 End If
             End If
@@ -283,9 +283,9 @@ Partial Public Class LicenseManager2
             valueList(EmbeddedData.ReadInt32(27791)) = ClientVersion
             Dim values As String() = valueList
             Dim response As String = SendRequest(StringResources.ReadString(44350), names, values)
-            If Not ArrayUtil.IsEmpty(response) Then
+            If Not ArrayUtil.IsNullOrEmpty(response) Then
                 response = Decrypt(response)
-                If Not ArrayUtil.IsEmpty(response) Then
+                If Not ArrayUtil.IsNullOrEmpty(response) Then
                     Dim fileTime As Long = Long.Parse(response)
                     ' FromFileTime reads 100-nanosecond ticks since 1601 UTC and returns local
                     ' time, so both sides of the subtraction are local. A negative or out-of-range

@@ -370,7 +370,7 @@ Partial Public Class LicenseManager2
 				If (Value IsNot Nothing) AndAlso Value.Length > EmbeddedData.ReadInt32(24783) Then
 					Throw New System.Exception(StringResources.ReadString(40609))
 				End If
-				Me.AttributeBytes = ArrayUtil.CopyBytes(Value)
+				Me.AttributeBytes = ArrayUtil.CloneBytes(Value)
 				If Not ArrayUtil.IsNullOrEmpty(Me.AttributeBytes) Then
 					Me.Flags = CType(CInt(Me.Flags) Or EmbeddedData.ReadInt32(24787), StatusFlags)
 				Else

@@ -56,7 +56,7 @@ Partial Public Class LicenseManager2
             End If
         End If
         If (CInt(AssemblyFlags) And EmbeddedData.ReadInt32(25243)) <> 0 Then
-            If Not ArrayUtil.ArraysEqual(name.GetPublicKeyToken(), EmbeddedData.ReadInt32(25247), AssemblyId.GetPublicKeyToken(), EmbeddedData.ReadInt32(25251), EmbeddedData.ReadInt32(25255)) Then
+            If Not ArrayUtil.CompareBytes(name.GetPublicKeyToken(), EmbeddedData.ReadInt32(25247), AssemblyId.GetPublicKeyToken(), EmbeddedData.ReadInt32(25251), EmbeddedData.ReadInt32(25255)) Then
                 Return EmbeddedData.ReadInt32(25259) <> 0
             End If
         End If
@@ -73,7 +73,7 @@ Partial Public Class LicenseManager2
                 Throw New Exception(StringResources.ReadString(41345))
             End If
             key = LoadedAssembly.GetName().GetPublicKey()
-            If ArrayUtil.IsEmpty(key) Then
+            If ArrayUtil.IsNullOrEmpty(key) Then
                 Throw New Exception(StringResources.ReadString(41551))
             End If
             path = LoadedAssembly.GetName().CodeBase
@@ -102,12 +102,12 @@ Partial Public Class LicenseManager2
                 Return EmbeddedData.ReadInt32(25303) <> 0
             End If
             Dim token As Byte() = name.GetPublicKeyToken()
-            If ArrayUtil.IsEmpty(token) Then
+            If ArrayUtil.IsNullOrEmpty(token) Then
                 Return EmbeddedData.ReadInt32(25307) <> 0
             End If
             ' The comparison spans PublicKey.Length bytes, so the shared PublicKey must be
             ' assigned first. A Nothing key throws, and the Catch records it.
-            If Not ArrayUtil.ArraysEqual(token, EmbeddedData.ReadInt32(25311), PublicKey, EmbeddedData.ReadInt32(25315), PublicKey.Length) Then
+            If Not ArrayUtil.CompareBytes(token, EmbeddedData.ReadInt32(25311), PublicKey, EmbeddedData.ReadInt32(25315), PublicKey.Length) Then
                 Return EmbeddedData.ReadInt32(25319) <> 0
             End If
             Dim path As String = asm.GetName().CodeBase
@@ -238,7 +238,7 @@ Partial Public Class LicenseManager2
     ''' Integer.Parse rejects, including overflow.
     ''' </summary>
     Public Overridable Function ReadIntSetting(ByVal key As String) As Integer
-        If ArrayUtil.IsEmpty(key) Then
+        If ArrayUtil.IsNullOrEmpty(key) Then
             Return FallbackValue
         End If
         Try
@@ -306,9 +306,9 @@ Partial Public Class LicenseManager2
             data(EmbeddedData.ReadInt32(25379)) = ClientVersion
             values = data
             response = SendRequest(StringResources.ReadString(41764), names, values)
-            If Not ArrayUtil.IsEmpty(response) Then
+            If Not ArrayUtil.IsNullOrEmpty(response) Then
                 response = Decrypt(response)
-                If Not ArrayUtil.IsEmpty(response) Then
+                If Not ArrayUtil.IsNullOrEmpty(response) Then
                     ' A reply equal to this state's name only adds a flag. Any other reply is
                     ' treated as license text and checked with Validate2.
                     If response = CType(EmbeddedData.ReadInt32(25383), LicenseHost).ToString() Then
@@ -364,9 +364,9 @@ Partial Public Class LicenseManager2
         data(EmbeddedData.ReadInt32(25435)) = ClientVersion
         values = data
         response = SendRequest(StringResources.ReadString(41764), names, values)
-        If Not ArrayUtil.IsEmpty(response) Then
+        If Not ArrayUtil.IsNullOrEmpty(response) Then
             response = Decrypt(response)
-            If Not ArrayUtil.IsEmpty(response) Then
+            If Not ArrayUtil.IsNullOrEmpty(response) Then
                 license = New LicenseManager2(response, KeyText)
                 If license IsNot Nothing Then
                     If license.Validate2() Then
@@ -397,9 +397,9 @@ Partial Public Class LicenseManager2
             data(EmbeddedData.ReadInt32(25479)) = ClientVersion
             values = data
             response = SendRequest(StringResources.ReadString(41781), names, values)
-            If Not ArrayUtil.IsEmpty(response) Then
+            If Not ArrayUtil.IsNullOrEmpty(response) Then
                 response = Decrypt(response)
-                If Not ArrayUtil.IsEmpty(response) Then
+                If Not ArrayUtil.IsNullOrEmpty(response) Then
                     ' Boolean.Parse throws on any other text. The Catch below records that
                     ' under the error state.
                     restored = Boolean.Parse(response)

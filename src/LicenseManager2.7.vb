@@ -119,7 +119,7 @@ Partial Public Class LicenseManager2
             ' missing name or token is left out, not written empty.
             AssemblyFlags = CType(EmbeddedData.ReadInt32(26211), NameFlags)
             If AssemblyId IsNot Nothing Then
-                If Not ArrayUtil.IsEmpty(AssemblyId.Name) Then
+                If Not ArrayUtil.IsNullOrEmpty(AssemblyId.Name) Then
                     AssemblyFlags = CType(CInt(AssemblyFlags) Or EmbeddedData.ReadInt32(26215), NameFlags)
                 End If
                 ' Each version part is written only when it lies within the bounds read here.
@@ -144,7 +144,7 @@ Partial Public Class LicenseManager2
                         AssemblyFlags = CType(CInt(AssemblyFlags) Or EmbeddedData.ReadInt32(26263), NameFlags)
                     End If
                 End If
-                If Not ArrayUtil.IsEmpty(AssemblyId.GetPublicKeyToken()) Then
+                If Not ArrayUtil.IsNullOrEmpty(AssemblyId.GetPublicKeyToken()) Then
                     AssemblyFlags = CType(CInt(AssemblyFlags) Or EmbeddedData.ReadInt32(26267), NameFlags)
                 End If
             End If

@@ -203,7 +203,7 @@ Partial Public Class LicenseManager2
             plainBytes = BlockCipher.DecryptBlock(cipherBytes, KeyBytes)
             Dim checkBytes As Byte()
             checkBytes = CryptoUtil.ComputeHash(plainBytes, 40)
-            If ArrayUtil.AreEqual(hashBytes, 0, checkBytes, 0, 40) Then
+            If ArrayUtil.CompareBytes(hashBytes, 0, checkBytes, 0, 40) Then
                 result = System.Text.Encoding.UTF8.GetString(plainBytes, 0, plainBytes.Length)
             End If
             Return result

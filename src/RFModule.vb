@@ -84,7 +84,7 @@ Friend NotInheritable Class GeneralDeviceCapabilitiesParameter
         ' leaves 22 bytes for entries. If more bytes were consumed than packetSize, the
         ' subtraction overflows instead of giving a count.
         Dim remaining As UInt16 = CUShort(packetSize - CUShort(llrpReader.Position - bodyStart))
-        ReceiveSensitivityEntries = CollectionReader.ReadParameters(llrpReader, CLng(remaining))
+        ReceiveSensitivityEntries = CollectionReader.ReadElements(llrpReader, CLng(remaining))
     End Sub
     Protected Overrides Sub WriteValue(ByVal llrpWriter As PacketWriter)
         llrpWriter.Write(MaxSupportedAntennas)

@@ -61,7 +61,7 @@ Friend NotInheritable Class RFSurveySpec
         ' The fixed fields take 2 + 4 + 4 = 10 bytes. A length of 18 leaves 8 bytes of child
         ' parameters.
         Dim parameterLength As UInt16 = CType((length - CType((reader.Position - startByte), UInt16)), UInt16)
-        Me.ChildParameters = CollectionReader.ReadParameters(reader, parameterLength)
+        Me.ChildParameters = CollectionReader.ReadElements(reader, parameterLength)
     End Sub
 
     Protected Overrides Sub WriteValue(ByVal writer As PacketWriter)

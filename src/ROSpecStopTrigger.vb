@@ -65,7 +65,7 @@ Friend NotInheritable Class RoSpecStopTrigger
         ' custom parameters. If the fixed fields ran past length, the conversion overflows and
         ' throws.
         Dim rem_len As UShort = CUShort(length - CUShort(rdr.Position - StartPos))
-        CustomParameters = CollectionReader.ReadList(rdr, CLng(rem_len))
+        CustomParameters = CollectionReader.ReadElements(rdr, CLng(rem_len))
     End Sub
 
     Protected Overrides Sub WriteValue(ByVal wtr As PacketWriter)

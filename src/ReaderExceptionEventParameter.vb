@@ -56,7 +56,7 @@ Friend NotInheritable Class ReaderExceptionEventParameter
         Me.Message = msg.ReadString()
         ' The bytes left after Message belong to nested parameters. For example, if nDataLength is
         ' 20 and ReadString advanced 8 bytes, then 12 bytes remain for the list.
-        Details = CollectionReader.ReadList(msg, nDataLength - CUShort(msg.Position - nBytesRead))
+        Details = CollectionReader.ReadElements(msg, nDataLength - CUShort(msg.Position - nBytesRead))
     End Sub
 
     Protected Overrides Sub WriteValue(ByVal msg As PacketWriter)

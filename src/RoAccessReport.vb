@@ -69,7 +69,7 @@ Friend NotInheritable Class RoAccessReport
         Dim current_pos As UInteger = len
         ' Every parameter in the body is read into one list first. That list is then divided
         ' into the three typed lists by position.
-        params = CollectionReader.ReadParameters(msg, current_pos)
+        params = CollectionReader.ReadElements(msg, current_pos)
 
         Dim new_pos As Integer = EmbeddedData.ReadInt32(5676)
         TagReports = SerializationHelper.ExtractRange(Of TagReportData)(params, new_pos, EmbeddedData.ReadInt32(5680), EmbeddedData.ReadInt32(5684))

@@ -75,7 +75,7 @@ Friend NotInheritable Class SingulationControl
         ' therefore be at least 7.
         Dim remaining As UInt16 = length - CUShort(reader.Position - startPosition)
 
-        Me.Parameters = CollectionReader.ReadList(reader, CLng(remaining))
+        Me.Parameters = CollectionReader.ReadElements(reader, CLng(remaining))
 
     End Sub
 

@@ -43,7 +43,7 @@ Friend NotInheritable Class TagSpec
         ' Nothing is read before the list, so remaining always equals length and the whole value
         ' is treated as nested parameters.
         Dim remaining As UInt16 = length - CUShort(reader.Position - startPosition)
-        Me.Parameters = CollectionReader.ReadList(reader, CLng(remaining))
+        Me.Parameters = CollectionReader.ReadElements(reader, CLng(remaining))
     End Sub
 
     Protected Overrides Sub WriteValue(ByVal writer As PacketWriter)
