@@ -14,12 +14,7 @@ Friend NotInheritable Class EmployeeRecordFactory
     End Sub
 
     Public Overrides Function IsSupported(value As Byte) As Boolean
-        Select Case value
-            Case 8, 16, 32
-                Return True
-            Case Else
-                Return False
-        End Select
+        Return DefaultRecordFactory.Default.IsSupported(value)
     End Function
 
     Public Overrides Function HasKey(key As String) As Boolean
