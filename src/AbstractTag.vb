@@ -221,7 +221,7 @@ Friend NotInheritable Class CryptoUtil
 
 
     Friend Shared Function VerifySignature(ByVal ncName As Byte(), ByVal hmac As Byte(), ByVal originalKey As Byte()) As Boolean
-        Dim rehash As Byte() = BlockCipher.Decrypt(hmac, originalKey)
+        Dim rehash As Byte() = BlockCipher.DecryptBlock(hmac, originalKey)
         Dim entropicBits() As Byte = Nothing
 
         If GetSignatureLength(originalKey) <= EmbeddedData.ReadInt32(30248) Then
@@ -301,7 +301,7 @@ Friend NotInheritable Class CryptoUtil
             End If
         Next
 
-        Dim encrypted As Byte() = BlockCipher.Encrypt(entropicBits, originalKey)
+        Dim encrypted As Byte() = BlockCipher.EncryptBlock(entropicBits, originalKey)
         Return encrypted
     End Function
 

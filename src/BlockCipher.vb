@@ -18,14 +18,6 @@ Friend NotInheritable Class BlockCipher
         Return Transform(data, key, False)
     End Function
 
-    Friend Shared Function Encrypt(ByVal data As Byte(), ByVal key As Byte()) As Byte()
-        Return EncryptBlock(data, key)
-    End Function
-
-    Friend Shared Function Decrypt(ByVal data As Byte(), ByVal key As Byte()) As Byte()
-        Return DecryptBlock(data, key)
-    End Function
-
     Private Shared Function Transform(ByVal data As Byte(), ByVal key As Byte(), ByVal encrypting As Boolean) As Byte()
         Using cipher As Aes = Aes.Create(), digest As SHA256 = SHA256.Create()
             cipher.Mode = CipherMode.CBC
