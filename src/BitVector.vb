@@ -92,11 +92,11 @@ Friend NotInheritable Class BitVector
         Get
             Dim total As Integer = EmbeddedData.ReadInt32(8784)
             For e As Integer = Me._words.Length - EmbeddedData.ReadInt32(8788) To EmbeddedData.ReadInt32(8796) Step EmbeddedData.ReadInt32(8792)
-                total = CountBits(Me._words(e))
+                total += CountBits(Me._words(e))
             Next e
 
             ' Masking keeps padding bits out of the count.
-            total = CountBits(Me._words(EmbeddedData.ReadInt32(8800)) And Me._lastWordMask)
+            total += CountBits(Me._words(EmbeddedData.ReadInt32(8800)) And Me._lastWordMask)
             Return total
         End Get
     End Property
