@@ -182,7 +182,7 @@ Friend NotInheritable Class BitVector2
                 For index = m_Bytes.Length - 1 To byteShift Step -1
                     m_Bytes(index) = m_Bytes(index - byteShift)
                 Next
-                For j As Integer = byteShift - 1 To 0 Step -1
+                For j As Integer = Math.Min(byteShift, m_Bytes.Length) - 1 To 0 Step -1
                     m_Bytes(j) = 0
                 Next
             End If
@@ -216,7 +216,7 @@ Friend NotInheritable Class BitVector2
                 For index = 0 To m_Bytes.Length - byteShift - 1
                     m_Bytes(index) = m_Bytes(index + byteShift)
                 Next
-                For j As Integer = m_Bytes.Length - byteShift To m_Bytes.Length - 1
+                For j As Integer = Math.Max(m_Bytes.Length - byteShift, 0) To m_Bytes.Length - 1
                     m_Bytes(j) = 0
                 Next
             End If
@@ -244,14 +244,14 @@ Friend NotInheritable Class BitVector2
             m_Bytes(index) = m_Bytes(index) Xor &HFF
         Next
         ' For Length Mod 8 = r the mask is the low r bits, for example &H0F when Length is 12.
-        ' When r is 0 the mask is 0.
+        ' When r is 0 the mask is &HFF.
         Dim mask As Byte = 1 << (m_Length Mod 8 And 7)
-        If (mask = 0) Then
-            mask = 7
+        If (mask = 1) Then
+            mask = &HFF
         Else
             mask = CByte(mask - 1)
         End If
-        m_Bytes(m_Bytes.Length - 1) = m_Bytes(m_Bytes.Length - 1) Xor mask
+        m_Bytes(m_Bytes.Length - 1) = m_Bytes(m_Bytes.Length - 1) And mask
     End Sub
     ''' <summary>
     ''' Inverts the bit at the specified index.
@@ -292,8 +292,8 @@ Friend NotInheritable Class BitVector2
         ' The last byte is assigned the mask rather than combined with it, so a 12-bit vector ends
         ' with &H0F.
         Dim mask As Byte = 1 << (m_Length Mod 8 And 7)
-        If (mask = 0) Then
-            mask = 7
+        If (mask = 1) Then
+            mask = &HFF
         Else
             mask = CByte(mask - 1)
         End If
