@@ -292,10 +292,6 @@ Implements IComparable, IComparable(Of BitVector3), IEquatable(Of BitVector3)
 	Public Overrides Function ToString() As String
 		Dim nSn As String = ArrayOps.JoinFormatted(Of UShort)(Words, StringResources.ReadString(2234), _
 			StringResources.ReadString(1587))
-		' With more than two words, only the 11 characters starting at index 4 are kept.
-		If Words.Length > 2 Then
-			nSn = nSn.Substring(4, 11) & ""
-		End If
 		' The header is shown as four uppercase hex digits. For example, 12288 is shown as
 		' "0x3000".
 		Return String.Format("[0x{0:X4}:{1}]", HeaderWord, nSn)
