@@ -38,7 +38,7 @@ Friend NotInheritable Class BlockPermalockOpSpec
     ''' <summary>
     ''' Action is not a parameter here and keeps its default of zero.
     ''' </summary>
-    Public Sub New(ByVal BlockPointer As UInt16, ByVal AccessPassword As UInt16, ByVal Bank As C1G2MemoryBank, ByVal IsLocked As Boolean, ByVal StartOffset As UInt16, ByVal EndOffset As UInt16, ByVal BlockMask As List(Of UInt16))
+    Public Sub New(ByVal BlockPointer As UInt16, ByVal AccessPassword As UInteger, ByVal Bank As C1G2MemoryBank, ByVal IsLocked As Boolean, ByVal StartOffset As UInt16, ByVal EndOffset As UInt16, ByVal BlockMask As List(Of UInt16))
         Me.BlockPointer = BlockPointer
         Me.AccessPassword = AccessPassword
         Me.Bank = Bank
