@@ -30,14 +30,14 @@ Friend NotInheritable Class BoundedQueue(Of T)
         ' MaxSize only reach 0 to MaxSize - 1; for a capacity of 10 there are 14 slots and 0 to 9
         ' are used.
         ReDim Items(MaxSize + 3)
-        ' Both events below are created unsignalled, so a caller waiting on NotFullHandle blocks
-        ' until the first removal even though the new queue has room.
+        ' The not-empty event below starts unsignalled and the not-full event starts signalled,
+        ' since a new queue has room but no data.
         ItemCount = 0
         ReadIndex = 0
         WriteIndex = 0
 
         'Item Removed from queue.
-        NotFullEvent = New ManualResetEvent(False)
+        NotFullEvent = New ManualResetEvent(True)
 
         'Item Added to queue.
         NotEmptyEvent = New ManualResetEvent(False)
@@ -121,14 +121,21 @@ Friend NotInheritable Class BoundedQueue(Of T)
         ' pass of this loop shares one budget; a 1000 ms timeout with a wake after 300 ms leaves
         ' 700 ms. The loop re-checks after each wake because the event stays set and another
         ' producer may fill the slot first.
-        While (ItemCount = MaxSize)
-            ' wait until the queue can accespt data
-            If (Not WaitForSignal(NotFullEvent, millisecondsTimeout)) Then
-                Throw New TimeoutException
-            End If
-        End While
-        ' add an item to the queue
-        StoreItem(item)
+        Do
+            While (ItemCount = MaxSize)
+                ' wait until the queue can accespt data
+                If (Not WaitForSignal(NotFullEvent, millisecondsTimeout)) Then
+                    Throw New TimeoutException
+                End If
+            End While
+            ' add an item to the queue
+            SyncLock SyncRoot
+                If ItemCount < MaxSize Then
+                    StoreItem(item)
+                    Return
+                End If
+            End SyncLock
+        Loop
     End Sub
 
     ''' <summary>
@@ -138,11 +145,13 @@ Friend NotInheritable Class BoundedQueue(Of T)
     ''' <returns>True if the item was added, false if it was not.</returns>
     Public Function TryEnqueue(ByVal item As T) As Boolean
         ' Never waits: a full queue returns False at once.
-        If (ItemCount < MaxSize) Then
-            ' add an item to the queue
-            StoreItem(item)
-            Return True
-        End If
+        SyncLock SyncRoot
+            If (ItemCount < MaxSize) Then
+                ' add an item to the queue
+                StoreItem(item)
+                Return True
+            End If
+        End SyncLock
         Return False
     End Function
 
@@ -158,12 +167,13 @@ Friend NotInheritable Class BoundedQueue(Of T)
     Public Function TryEnqueue(ByVal item As T, ByVal millisecondsTimeout As Integer) As Boolean
         ' Same shared timeout budget as Enqueue, but running out returns False instead of
         ' throwing.
-        While (ItemCount >= MaxSize)
-            ' wait until the queue can accept more data
-            If Not WaitForSignal(NotFullEvent, millisecondsTimeout) Then Return False
-        End While
-        ' add an item to the queue
-        StoreItem(item)
+        Do
+            While (ItemCount >= MaxSize)
+                ' wait until the queue can accept more data
+                If Not WaitForSignal(NotFullEvent, millisecondsTimeout) Then Return False
+            End While
+            ' add an item to the queue
+        Loop Until TryEnqueue(item)
         Return True
     End Function
 
@@ -180,14 +190,18 @@ Friend NotInheritable Class BoundedQueue(Of T)
     ''' </summary>
     ''' <returns>The item removed from the queue.</returns>
     Public Function Dequeue(ByVal millisecondsTimeout As Integer) As T
-        While (ItemCount = EmbeddedData.ReadInt32(18292))
-            ' wait until the queue is not empty
-            If (Not WaitForSignal(NotEmptyEvent, millisecondsTimeout)) Then
-                Throw New TimeoutException
-            End If
-        End While
-        ' remove an item from the queue
-        Return RemoveItem()
+        Do
+            While (ItemCount = EmbeddedData.ReadInt32(18292))
+                ' wait until the queue is not empty
+                If (Not WaitForSignal(NotEmptyEvent, millisecondsTimeout)) Then
+                    Throw New TimeoutException
+                End If
+            End While
+            ' remove an item from the queue
+            SyncLock SyncRoot
+                If ItemCount > 0 Then Return RemoveItem()
+            End SyncLock
+        Loop
     End Function
 
     ''' <summary>
@@ -196,10 +210,12 @@ Friend NotInheritable Class BoundedQueue(Of T)
     ''' <param name="item">The removed item if any.</param>
     ''' <returns>True if an item is removed form the queue, false if no item was removed.</returns>
     Public Function TryDequeue(ByRef item As T) As Boolean
-        If (ItemCount > 0) Then
-            item = RemoveItem()
-            Return True
-        End If
+        SyncLock SyncRoot
+            If (ItemCount > 0) Then
+                item = RemoveItem()
+                Return True
+            End If
+        End SyncLock
         ' For a value type T, Nothing becomes the default value, so callers must use the return
         ' value, not item, to tell whether anything was removed.
         item = Nothing
@@ -217,15 +233,16 @@ Friend NotInheritable Class BoundedQueue(Of T)
     ''' <returns>True if an item is removed form the queue, false if no item was removed.</returns>
     Public Function TryDequeue(ByRef item As T, ByVal millisecondsTimeout As Integer) As Boolean
         ' Every wake re-checks the count, since another consumer may take the item first.
-        While (ItemCount = 0)
-            ' wait until the queue is not empty
-            If (Not WaitForSignal(NotEmptyEvent, millisecondsTimeout)) Then
-                item = Nothing
-                Return False
-            End If
-        End While
-        ' remove an item from the queue
-        item = RemoveItem()
+        Do
+            While (ItemCount = 0)
+                ' wait until the queue is not empty
+                If (Not WaitForSignal(NotEmptyEvent, millisecondsTimeout)) Then
+                    item = Nothing
+                    Return False
+                End If
+            End While
+            ' remove an item from the queue
+        Loop Until TryDequeue(item)
         Return True
     End Function
 
@@ -265,17 +282,22 @@ Friend NotInheritable Class BoundedQueue(Of T)
     ''' Empty the queue.
     ''' </summary>
     Public Sub Clear()
-        ' initialize members
-        ItemCount = EmbeddedData.ReadInt32(18336)
-        ReadIndex = EmbeddedData.ReadInt32(18340)
-        WriteIndex = EmbeddedData.ReadInt32(18344)
+        SyncLock SyncRoot
+            ' initialize members
+            ItemCount = EmbeddedData.ReadInt32(18336)
+            ReadIndex = EmbeddedData.ReadInt32(18340)
+            WriteIndex = EmbeddedData.ReadInt32(18344)
 
-        ' de-reference any objects
-        Dim i As Integer = EmbeddedData.ReadInt32(18348)
-        While (i <= Items.Length - EmbeddedData.ReadInt32(18352))
-            Items(i) = Nothing
-            i += EmbeddedData.ReadInt32(18356)
-        End While
+            ' de-reference any objects
+            Dim i As Integer = EmbeddedData.ReadInt32(18348)
+            While (i <= Items.Length - EmbeddedData.ReadInt32(18352))
+                Items(i) = Nothing
+                i += EmbeddedData.ReadInt32(18356)
+            End While
+
+            NotEmptyEvent.Reset()
+            NotFullEvent.Set()
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -300,7 +322,8 @@ Friend NotInheritable Class BoundedQueue(Of T)
             If ItemCount = EmbeddedData.ReadInt32(18368) Then
                 ' signal the data available event
                 NotEmptyEvent.Set()
-            ElseIf ItemCount = MaxSize Then
+            End If
+            If ItemCount = MaxSize Then
                 ' reset the space available event since the queue is full
                 NotFullEvent.Reset()
             End If
@@ -333,7 +356,8 @@ Friend NotInheritable Class BoundedQueue(Of T)
             If ItemCount = MaxSize - EmbeddedData.ReadInt32(18380) Then
                 ' signal the data removed event
                 NotFullEvent.Set()
-            ElseIf ItemCount = EmbeddedData.ReadInt32(18384) Then
+            End If
+            If ItemCount = EmbeddedData.ReadInt32(18384) Then
                 ' reset the data available event since the queue is empty
                 NotEmptyEvent.Reset()
             End If
