@@ -446,7 +446,7 @@ Friend NotInheritable Class BlockWriteOpSpecResult
     Protected Friend Const ElementName As String = "C1G2BlockWriteOpSpecResult"
     Protected Friend Const TypeId As UShort = 354
 
-    Public Result As SessionState
+    Public Result As WriteResultCode
 
     Public OpSpecId As UShort
     Public WordsWritten As UShort
@@ -491,7 +491,7 @@ Friend NotInheritable Class BlockWriteOpSpecResult
     ''' </summary>
     Protected Overrides Sub ReadValue(ByVal buffer As BigEndianReader, ByVal length As UShort)
         ' Cast without a range check, so an undefined value is kept as its number.
-        Result = CType(buffer.ReadByte(), SessionState)
+        Result = CType(buffer.ReadByte(), WriteResultCode)
         OpSpecId = buffer.ReadUInt16()
         WordsWritten = buffer.ReadUInt16()
     End Sub
