@@ -30,6 +30,7 @@ Friend NotInheritable Class ComNumberComparer
 
         ' Names that do not match sort after COM names.
         If Not Regex.IsMatch(xs, c_comPattern) Then
+            If Not Regex.IsMatch(ys, c_comPattern) Then Return String.CompareOrdinal(xs, ys)
             Return 1
         End If
         If Not Regex.IsMatch(ys, c_comPattern) Then
