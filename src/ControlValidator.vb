@@ -465,12 +465,15 @@ Friend NotInheritable Class ControlValidator
             End If
             'Perform Testing
             Dim i As String = ctrl.Text
-            ' The pattern test runs before CUInt, so text the pattern rejects never reaches
-            ' the conversion.
+            ' The pattern test runs before UInteger.TryParse, so text the pattern rejects never
+            ' reaches the conversion.
             If Not Regex.IsMatch(i, StringResources.ReadString(38056)) Then
                 Return CBool(EmbeddedData.ReadInt32(19024))
             End If
-            Dim ui As UInteger = CUInt(i)
+            Dim ui As UInteger
+            If Not UInteger.TryParse(i, ui) Then
+                Return CBool(EmbeddedData.ReadInt32(19024))
+            End If
             ' Inclusive on both ends, compared as unsigned values.
             If _minValue <= ui AndAlso ui <= _maxValue Then
                 Return CBool(EmbeddedData.ReadInt32(19028))
@@ -536,7 +539,10 @@ Friend NotInheritable Class ControlValidator
             If Not Regex.IsMatch(i, StringResources.ReadString(38056)) Then
                 Return CBool(EmbeddedData.ReadInt32(19056))
             End If
-            Dim l As Long = CLng(i)
+            Dim l As Long
+            If Not Long.TryParse(i, l) Then
+                Return CBool(EmbeddedData.ReadInt32(19056))
+            End If
             ' Inclusive on both ends. Thirteen-digit codes fit easily within Long.
             If _minValue <= l AndAlso l <= _maxValue Then
                 Return CBool(EmbeddedData.ReadInt32(19060))
@@ -599,8 +605,11 @@ Friend NotInheritable Class ControlValidator
             If Not Regex.IsMatch(i, StringResources.ReadString(38056)) Then
                 Return CBool(EmbeddedData.ReadInt32(19088))
             End If
-            ' Only text the shared pattern accepts reaches CULng.
-            Dim ul As ULong = CULng(i)
+            ' Only text the shared pattern accepts reaches ULong.TryParse.
+            Dim ul As ULong
+            If Not ULong.TryParse(i, ul) Then
+                Return CBool(EmbeddedData.ReadInt32(19088))
+            End If
             If _minValue <= ul AndAlso ul <= _maxValue Then
                 Return CBool(EmbeddedData.ReadInt32(19092))
             End If
