@@ -146,7 +146,7 @@ Friend NotInheritable Class DeviceIdReader
             End If
 
             If result = CType(EmbeddedData.ReadInt32(224) And &HFFFFFFFFL, ResultCode) Then
-                newArray = New Byte(CInt(uniqueID.Header.Version - Marshal.SizeOf(GetType(DataHeader)) - 1) + EmbeddedData.ReadInt32(228) - 1) {}
+                newArray = New Byte(CInt(uniqueID.Header.Size - Marshal.SizeOf(GetType(DataHeader)) - 1) + EmbeddedData.ReadInt32(228) - 1) {}
 
                 Dim ndx As Integer = EmbeddedData.ReadInt32(232)
                 While ndx <= newArray.Length - EmbeddedData.ReadInt32(236)
