@@ -18,6 +18,7 @@ Friend NotInheritable Class FilterTimeRange
 	End Sub
 
 	Public Sub New(ByVal startDayValue As ChecksumMode, ByVal endDayValue As FrameType)
+		Me.Intervals = New System.Collections.Generic.List(Of ProtocolElement)
 		Me.StartDay = startDayValue
 		Me.EndDay = endDayValue
 	End Sub
