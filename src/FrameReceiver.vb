@@ -55,8 +55,8 @@ Friend NotInheritable Class FrameReceiver
     REM Stops listening and cleans up.
     Public Sub Detach()
         If RFIDPort IsNot Nothing Then
+            RemoveHandler RFIDPort.DataReceived, AddressOf RxEvtDelegate
             If RFIDPort.IsConnected Then
-                RemoveHandler RFIDPort.DataReceived, AddressOf RxEvtDelegate
                 RFIDPort.Disconnect()
             End If
         End If
@@ -79,7 +79,7 @@ Friend NotInheritable Class FrameReceiver
     Private Sub RxEvtDelegate(ByVal sender As ConnectionBase, _
       ByVal data() As Byte, ByVal count As Integer)
         Dim pointer As Long
-        Dim cbArray As BigEndianReader
+        Dim cbArray As BigEndianReader = Nothing
         Dim RxFrame As ProtocolMessage
 
         Try
@@ -108,9 +108,13 @@ Friend NotInheritable Class FrameReceiver
             REM Keep the unparsed bytes for the next call
             RxData = cbArray.ReadBytes(CUInt(cbArray.RemainingBytes))
         Catch ex As Exception
-            ' After an unexpected failure the buffer holds only a copy of this chunk. Earlier
-            ' leftover bytes are dropped.
-            RxData = ArrayOps.DuplicateArray(Of Byte)(data)
+            ' After an unexpected failure the unread bytes are kept once the chunk was combined;
+            ' otherwise the buffer holds only a copy of this chunk.
+            If cbArray IsNot Nothing Then
+                RxData = cbArray.ReadBytes(CUInt(cbArray.RemainingBytes))
+            Else
+                RxData = ArrayOps.DuplicateArray(Of Byte)(data)
+            End If
             Dim level As Integer = EmbeddedData.ReadInt32(8512)
             Dim text As String = StringResources.ReadString(22171)
             Dim args() As Object = New Object(EmbeddedData.ReadInt32(8516) - 1) {}
