@@ -58,7 +58,7 @@ Friend NotInheritable Class GetRospecsResponseMessage
         Get
             ' The total is the status length plus the length of every element in Parameters,
             ' matching what WriteBody emits.
-            Return CUShort(SerializationHelper.GetSerializedLength(Status) + SerializationHelper.GetSerializedLength(Parameters))
+            Return CUInt(SerializationHelper.GetSerializedLength(Status) + SerializationHelper.GetSerializedLength(Parameters))
         End Get
     End Property
     ''' <summary>
