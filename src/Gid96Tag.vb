@@ -182,7 +182,7 @@ Imports System.Text.RegularExpressions
         ' "gid-96" scheme matches. A null tagUri makes Regex.Match throw before any parsing.
         If Regex.Match(tagUri, Gid96Tag.UriPattern).Success Then
             Dim items As String() = tagUri.Split(":"c)
-            Dim values As String() = items(3).Split("."c)
+            Dim values As String() = items(4).Split("."c)
             Dim managerNumber As ULong = values(0)
             Dim objectClass As ULong = values(1)
             Dim serialNumber As ULong = values(2)
