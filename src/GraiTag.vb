@@ -145,23 +145,23 @@ Friend NotInheritable Class GraiTag
     Shared Sub New()
         Dim temp As Integer()
         temp = New Integer(7) {}
-        temp(0) = 47
-        temp(1) = 44
-        temp(2) = 40
-        temp(3) = 37
-        temp(4) = 34
-        temp(5) = 30
-        temp(6) = 27
+        temp(0) = 40
+        temp(1) = 37
+        temp(2) = 34
+        temp(3) = 30
+        temp(4) = 27
+        temp(5) = 24
+        temp(6) = 20
         temp(7) = 24
         PartitionPrefixBits = temp
         temp = New Integer(7) {}
-        temp(0) = 1
-        temp(1) = 4
-        temp(2) = 7
-        temp(3) = 10
-        temp(4) = 14
-        temp(5) = 17
-        temp(6) = 20
+        temp(0) = 12
+        temp(1) = 11
+        temp(2) = 10
+        temp(3) = 9
+        temp(4) = 8
+        temp(5) = 7
+        temp(6) = 6
         temp(7) = 24
         PartitionDigitCounts = temp
     End Sub
@@ -402,9 +402,9 @@ Friend NotInheritable Class GraiTag
         ' SchemeName7 prefix is accepted.
         If Regex.Match(uri, "^" & SchemeName7 & ":[0-7]\.([0-9]{12}\.|[0-9]{11}\.[0-9]{1}|[0-9]{10}\.[0-9]{2}|[0-9]{9}\.[0-9]{3}|[0-9]{8}\.[0-9]{4}|[0-9]{7}\.[0-9]{5}|[0-9]{6}\.[0-9]{6})\.([!""%-/0-9:-?A-Z_a-z]{1,16})$").Success Then
 
-            Dim sArr = uri.Split(":"c)
-            Dim rest = sArr(2)
-            Dim gArr = rest.Split("."c)
+            Dim sArr = uri.Split(New Char() {":"c}, 2)
+            Dim rest = sArr(1)
+            Dim gArr = rest.Split(New Char() {"."c}, 4)
             Dim filter As Byte
             ' Implicit string-to-Byte conversion. The pattern has already limited the text to
             ' one digit from 0 to 7.
@@ -414,19 +414,19 @@ Friend NotInheritable Class GraiTag
             partition = ComputePadding(gArr(1).Length)
 
             Dim companyPrefix As ULong
-            companyPrefix = gArr(2)
+            companyPrefix = gArr(1)
 
             Dim assetType As ULong
             ' The pattern allows an empty asset type field when the prefix takes all 12
             ' digits. That case is read as MinAssetNumber.
-            If gArr(3) = "" Then
+            If gArr(2) = "" Then
                 assetType = MinAssetNumber
             Else
-                assetType = gArr(3)
+                assetType = gArr(2)
             End If
 
             Dim serial As String
-            serial = gArr(4)
+            serial = gArr(3)
 
             Dim tag As New GraiTag( _
             filter, partition, companyPrefix, assetType, _
@@ -446,8 +446,8 @@ Friend NotInheritable Class GraiTag
 
     Public Shared Function GetCompanyPrefixBits(ByVal partition As Integer) As Integer
         ValidatePartition(partition)
-        ' Partitions 8 to 99 pass ValidatePartition but lie outside the 8-entry table, so
-        ' indexing throws IndexOutOfRangeException.
+        ' ValidatePartition limits the partition to 0 to 6, which lies inside the 8-entry
+        ' table.
         Return PartitionPrefixBits(partition)
     End Function
 
@@ -467,7 +467,7 @@ Friend NotInheritable Class GraiTag
 
     Public Shared Function GetAssetNumberDigits(ByVal partition As Integer) As Integer
         ValidatePartition(partition)
-        Return TotalBitLength - PartitionDigitCounts(partition)
+        Return 12 - PartitionDigitCounts(partition)
     End Function
 
     ''' <summary>
@@ -513,7 +513,7 @@ Friend NotInheritable Class GraiTag
     ''' <param name="bytes">Array of byte values to convert</param>
     Public Shared Function FromBytes(ByVal bytes As Byte()) As String
 
-        Dim serial As String = EpcTag.DecodeAscii(bytes)
+        Dim serial As String = Nothing
 
         Try
             serial = EpcTag.DecodeAscii(bytes)
@@ -565,8 +565,8 @@ Friend NotInheritable Class GraiTag
 #End Region 'Properties
 
     Protected Shared Function ComputePadding(ByVal prefixDigits As Integer) As Byte
-        ' This returns 44 minus the argument; for example, a 7-digit group gives 37.
-        Return CByte(TotalBitLength - prefixDigits)
+        ' This returns 12 minus the argument; for example, a 7-digit group gives 5.
+        Return CByte(12 - prefixDigits)
     End Function
 
 #Region "Variable Value Range Checks Functions "
@@ -577,9 +577,9 @@ Friend NotInheritable Class GraiTag
     ''' <param name="partition">Value raw to be checked</param>
     ''' <remarks>OffsetResolverException</remarks>
     Protected Shared Sub ValidatePartition(ByVal partition As Integer)
-        ' Range 0 to 99, the same as the limits used by PartitionValue.
-        If partition < 0 Or 99 < partition Then
-            Throw New OffsetResolverException("(Pure-Identity) EPC Tag URI", "([0-9]{12}\.|[0-9]{11}\.[0-9]{1}|[0-9]{10}\.[0-9]{2}|[0-9]{9}\.[0-9]{3}|[0-9]{8}\.[0-9]{4}|[0-9]{7}\.[0-9]{5}|[0-9]{6}\.[0-9]{6})", CObj(partition), CByte(0), CByte(99))
+        ' Range MinPartitionValue to MaxPartitionValue, 0 to 6.
+        If partition < MinPartitionValue Or MaxPartitionValue < partition Then
+            Throw New OffsetResolverException("(Pure-Identity) EPC Tag URI", "([0-9]{12}\.|[0-9]{11}\.[0-9]{1}|[0-9]{10}\.[0-9]{2}|[0-9]{9}\.[0-9]{3}|[0-9]{8}\.[0-9]{4}|[0-9]{7}\.[0-9]{5}|[0-9]{6}\.[0-9]{6})", CObj(partition), MinPartitionValue, MaxPartitionValue)
         End If
     End Sub
 
