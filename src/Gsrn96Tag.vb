@@ -295,7 +295,7 @@ Friend NotInheritable Class Gsrn96Tag
     Public Overrides Function GetTagPattern() As String
         ' Both parts are zero-padded to fixed widths so that parsing the text back recovers the
         ' partition from the field lengths.
-        Dim companyWidth As Integer = ServiceReferenceBitLength
+        Dim companyWidth As Integer = CompanyPrefixDigits
         Dim referenceWidth As Integer = EmbeddedData.ReadInt32(13168) - ServiceReferenceBitLength
         Return CompanyPrefix.ToString(StringResources.ReadString(26633) & companyWidth.ToString()) &
                StringResources.ReadString(2903) &
@@ -323,7 +323,7 @@ Friend NotInheritable Class Gsrn96Tag
     End Function
 
     Public Shared Function GetCompanyPrefixCount(partition As Integer) As ULong
-        Return CULng(Math.Pow(EmbeddedData.ReadDouble(13220), GetServiceReferenceBitLength(partition))) - CULng(EmbeddedData.ReadInt32(13228))
+        Return CULng(Math.Pow(EmbeddedData.ReadDouble(13220), GetCompanyPrefixDigits(partition))) - CULng(EmbeddedData.ReadInt32(13228))
     End Function
 
     Public Shared Function GetCompanyPrefixBitLength(partition As Integer) As Integer
