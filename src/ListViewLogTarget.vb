@@ -153,6 +153,7 @@ Friend NotInheritable Class ListViewLogTarget
                 lvwtm.BackColor = bc
                 Dim v As ListViewItem = _listView.Items.Add(lvwtm)
                 _listView.ResumeLayout()
+                If _autoScroll Then v.EnsureVisible()
 
             End If
         Catch ex As Exception
