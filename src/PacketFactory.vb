@@ -28,7 +28,7 @@ Friend NotInheritable Class PacketFactory
     ''' <param name="response">Tag</param>
     ''' <returns>Success or failure.</returns>
     ''' 
-    Public Shared Function TryCreate(ByVal addr As UShort, ByVal data() As UShort, ByVal response As EpcTag) As Boolean
+    Public Shared Function TryCreate(ByVal addr As UShort, ByVal data() As UShort, ByRef response As EpcTag) As Boolean
         Try
             response = Create(addr, data)
             Return If(response Is Nothing, 1, 0) = EmbeddedData.ReadInt32(10088)
@@ -102,7 +102,7 @@ Friend NotInheritable Class PacketFactory
     ''' <param name="data">Tag memory words.</param>
     ''' <returns>Success or failure.</returns>
     ''' 
-    Public Shared Function TryCreate(ByVal i_iType As Integer, ByVal addr As UShort, ByVal data() As UShort, ByVal response As EpcTag) As Boolean
+    Public Shared Function TryCreate(ByVal i_iType As Integer, ByVal addr As UShort, ByVal data() As UShort, ByRef response As EpcTag) As Boolean
         Try
             response = Create(i_iType, addr, data)
             Return If(response Is Nothing, 1, 0) = EmbeddedData.ReadInt32(10116)
