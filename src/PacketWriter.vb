@@ -304,12 +304,12 @@ Friend NotInheritable Class PacketWriter
             value = ""
         End If
 
-        ' The prefix is the UTF-16 character count. It equals the number of UTF-8 bytes that
-        ' follow only when every character is ASCII: "é" gives a prefix of 1 followed by two
-        ' bytes. A null string is written as 00 00.
-        Me.Write(CUShort(value.Length))
+        ' The prefix is the number of UTF-8 bytes that follow: "é" gives a prefix of 2 followed
+        ' by two bytes. A null string is written as 00 00.
+        Dim bytes As Byte() = System.Text.Encoding.UTF8.GetBytes(value)
+        Me.Write(CUShort(bytes.Length))
 
-        Me.Write(System.Text.Encoding.UTF8.GetBytes(value))
+        Me.Write(bytes)
     End Sub
 
     ''' <summary>
