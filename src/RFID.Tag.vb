@@ -108,7 +108,7 @@ Imports System.Text.RegularExpressions
         Return Create(tag.Header, tag.CopyWords())
     End Function
     Public Shared Function Create(ByVal pc As UShort, ByVal words() As UShort) As EpcTag
-        Return New EpcTag(CInt(pc), words)
+        Return New EpcTag(words.Length * 16, pc, words)
     End Function
     ''' <summary>
     ''' Any exception from Create is swallowed, and the tag comes back as Nothing.
@@ -184,7 +184,7 @@ Imports System.Text.RegularExpressions
     ''' already been initialized.
     ''' </summary>
     Protected Sub SetParts(ByVal bits As Integer, ByVal pc As UShort, ByVal words() As UShort)
-        If TagBits.IsValidPcWord(pc) Then
+        If Not TagBits.IsValidPcWord(pc) Then
             Dim msg As String = String.Format(StringResources.ReadString(25386), pc)
             Throw New System.ArgumentException(msg, StringResources.ReadString(5233))
         End If
