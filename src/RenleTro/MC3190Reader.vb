@@ -144,8 +144,8 @@ Namespace Global.RenleTro
 				For Each item In e
 
 					Dim t As New RFIDTag()
-					t.AntennaId = item.Rssi
-					t.RSSI = item.Antenna
+					t.AntennaId = item.Antenna
+					t.RSSI = item.Rssi
 					' A record with no TagId is still added, with TagId left unset.
 					If Not item.TagId Is Nothing Then
 						' Calvenex96Tag and CalvenexEmployeeTag report only their body. Every other tag type
