@@ -161,7 +161,7 @@ Partial Friend NotInheritable Class RfidReader
             ' TagId.
             Try
                 If Me.TagId IsNot Nothing Then
-                    sResult = String.Format("Tag EPC hash {0}; Antenna {1}; PC {2}", Me.TagId.ToString, Me.Rssi, Me.Antenna)
+                    sResult = String.Format("Tag EPC hash {0}; Antenna {1}; RSSI {2}", Me.TagId.ToString, Me.Antenna, Me.Rssi)
                     If Me.Epc IsNot Nothing Then
                         sResult &= " (" & ArrayOps.JoinFormatted(Of UShort)(Me.Epc.ToArray, "PC", "") & ")"
                     End If
@@ -676,7 +676,7 @@ Partial Friend NotInheritable Class RfidReader
     ''' </summary>
     Public Sub QueueTimedInventory(ByVal timeout As UShort)
         Dim request As PendingRequest = New PendingRequest(timeout)
-        Me._queue.Enqueue(New ReaderMessage(ReaderCommand.InventoryStart, request))
+        Me._queue.Enqueue(New ReaderMessage(ReaderCommand.ReadTag, request))
     End Sub
 
     Public Function WaitForRead(Optional ByVal timeout As Integer = 1500) As Boolean
@@ -695,7 +695,7 @@ Partial Friend NotInheritable Class RfidReader
     End Function
 
     Public Sub QueueReadTagStart()
-        Me._queue.Enqueue(New ReaderMessage(ReaderCommand.InventoryStart))
+        Me._queue.Enqueue(New ReaderMessage(ReaderCommand.ReadTagStart))
     End Sub
 
     Public Sub QueueAbort(ByVal id As Int32)
@@ -829,7 +829,7 @@ Partial Friend NotInheritable Class RfidReader
     ''' </summary>
     Private Sub SetStatus(ByVal newStatus As RfidReader.ReaderEventArgs)
         If Me._status <> newStatus Then
-            RaiseEvent StatusChanged(Me, Me._status)
+            RaiseEvent StatusChanged(Me, newStatus)
         End If
         Me._status = newStatus
     End Sub
@@ -981,8 +981,8 @@ Partial Friend NotInheritable Class RfidReader
                                 Me._tagData = ArrayOps.JoinFormatted(Of Byte)(readerIdentification.ReaderId.ToArray(), StringResources.ReadString(461), StringResources.ReadString(487))
 
                             Case IdentificationType.Epc
-                                ' Bit length is ReaderId.Count * 16, so 6 entries give 96.
-                                Me._tagData = String.Format(StringResources.ReadString(1562), readerIdentification.ReaderId.Count * 16, ArrayOps.JoinFormatted(Of Byte)(readerIdentification.ReaderId.ToArray(), StringResources.ReadString(461), ""))
+                                ' Bit length is ReaderId.Count * 8, so 12 entries give 96.
+                                Me._tagData = String.Format(StringResources.ReadString(1562), readerIdentification.ReaderId.Count * 8, ArrayOps.JoinFormatted(Of Byte)(readerIdentification.ReaderId.ToArray(), StringResources.ReadString(461), ""))
 
                             Case Else
                                 Me._tagData = ArrayOps.JoinFormatted(Of Byte)(readerIdentification.ReaderId.ToArray(), StringResources.ReadString(461), StringResources.ReadString(1587))
@@ -1444,7 +1444,7 @@ Partial Friend NotInheritable Class RfidReader
                     Case ReaderEventArgs.Stopped
                         Exit Sub
                     Case ReaderEventArgs.Reading, ReaderEventArgs.Inventorying
-                        tags.Add(New TagInfo(AddressParser.Resolve(epc), CInt(antenna), rssi))
+                        tags.Add(New TagInfo(AddressParser.Resolve(epc), CInt(rssi), CSByte(antenna)))
                 End Select
 
             Next
