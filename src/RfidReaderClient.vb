@@ -35,6 +35,7 @@ Friend NotInheritable Class RfidReaderClient
     ''' </summary>
     Private _responseSignal As ManualResetEvent  'Sync transaction thread indicator
     Private _transactionId As UInt32  'LLRP transaction ID
+    Private ReadOnly _transactionLock As New Object() 'Guards _transactionId
     Private _lastStatus As LlrpStatus 'Tracks the last received LLRP status
     Private _lastError As ErrorMessage 'Tracks the last received LLRP Error object
 
@@ -622,17 +623,19 @@ Friend NotInheritable Class RfidReaderClient
     ''' Retrieves the next available transaction ID for the reader command.
     ''' </summary>
     Private Function NextTransactionId() As UInt32
-        ' Post-increment: the caller gets the value before the step.
-        Dim current As UInt32 = Me._transactionId
-        ' The mask widens the Int32 to a Long that holds its unsigned bits, so -1 becomes
-        ' 4294967295 instead of overflowing CUInt. The bound is checked before adding, and at or
-        ' above it the counter restarts instead of growing.
-        If (Me._transactionId < CUInt(EmbeddedData.ReadInt32(4960) And &HFFFFFFFFL)) Then
-            Me._transactionId += CUInt(EmbeddedData.ReadInt32(4964))
-        Else
-            Me._transactionId = CUInt(EmbeddedData.ReadInt32(4968))
-        End If
-        Return current
+        SyncLock _transactionLock
+            ' Post-increment: the caller gets the value before the step.
+            Dim current As UInt32 = Me._transactionId
+            ' The mask widens the Int32 to a Long that holds its unsigned bits, so -1 becomes
+            ' 4294967295 instead of overflowing CUInt. The bound is checked before adding, and at or
+            ' above it the counter restarts instead of growing.
+            If (Me._transactionId < CUInt(EmbeddedData.ReadInt32(4960) And &HFFFFFFFFL)) Then
+                Me._transactionId += CUInt(EmbeddedData.ReadInt32(4964))
+            Else
+                Me._transactionId = CUInt(EmbeddedData.ReadInt32(4968))
+            End If
+            Return current
+        End SyncLock
     End Function
     ''' <summary>
     ''' Sends a request and receives the matching response from the LLRP reader.
@@ -650,6 +653,9 @@ Friend NotInheritable Class RfidReaderClient
                 'Use the next available response to check for success condition.
                 Select Case Me.TryReceiveMessage(response, EmbeddedData.ReadInt32(4976))
                     Case True
+                        'Skip replies left over from earlier requests
+                        While response.Length <> request.Length AndAlso Me.TryReceiveMessage(response, EmbeddedData.ReadInt32(4976))
+                        End While
                         'Verify that the result returned is for the same transaction ID as the request
                         If Not response Is Nothing AndAlso response.Length = request.Length Then
                             result = 1
@@ -763,7 +769,7 @@ Friend NotInheritable Class RfidReaderClient
                     ' subscriber delays or prevents the ack.
                     RaiseEvent KeepAliveReceived(Me)
                     'Acknowledge the keep-alive
-                    Me.SendRequestNoResponse(New KeepAliveAck(message.Length))
+                    Me.TransmitMessage(New KeepAliveAck(message.Length))
             End Select
         Catch ex As Exception
             'No action
