@@ -153,6 +153,10 @@ Friend NotInheritable Class SerialPortChannel
         Try
             ' All settings are applied before Open, so a change made after connecting has no
             ' effect until the next Connect.
+            If _serialPort IsNot Nothing Then
+                RemoveHandler _serialPort.DataReceived, AddressOf DataReceivedHandler
+                _serialPort.Dispose()
+            End If
             _serialPort = New System.IO.Ports.SerialPort(_PortName, _BaudRate, _Parity, _DataBits, _StopBits)
             _serialPort.Handshake = _Handshake
             _serialPort.ReadTimeout = _ReadTimeout
@@ -234,13 +238,12 @@ Friend NotInheritable Class SerialPortChannel
     Private Overloads Sub DataReceivedHandler(ByVal sender As Object, ByVal e As SerialDataReceivedEventArgs)
         Try
             Dim count As Integer = _serialPort.BytesToRead
-            ' A single waiting byte is not read here and stays in the input buffer until more
-            ' bytes arrive or the next send discards it.
-            If count > 1 Then
+            ' Every waiting byte, including a single one, is read and delivered here.
+            If count > 0 Then
                 Dim result(count - 1) As Byte
                 Dim read As Integer
                 read = _serialPort.Read(result, 0, count)
-                MyBase.OnDataReceived(result, count)
+                MyBase.OnDataReceived(result, read)
             End If
         Catch ex As Exception
             LogDispatcher.WriteAll(LogLevel2.ErrorOccured, "Serial port data receive exception: %1", New Object() {ex.Message})
