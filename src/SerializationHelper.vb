@@ -8,7 +8,7 @@ Friend Module SerializationHelper
     ''' <summary>
     ''' The trailing Z is copied literally; FormatDateTime does not convert the value to UTC first.
     ''' </summary>
-    Public Const DateTimeFormat As String = "yyyy-MM-ddThh:mm:ss.fffZ"
+    Public Const DateTimeFormat As String = "yyyy-MM-ddTHH:mm:ss.fffZ"
     Public Const MaxCount As Integer = Integer.MaxValue
 
 
@@ -85,9 +85,9 @@ Friend Module SerializationHelper
 
     Public Sub SetBit(ByRef value As UInt32, ByVal bitIndex As Int32, ByVal [set] As Boolean)
         If [set] Then
-            value = value Or CUInt(1 << bitIndex)
+            value = value Or (CUInt(1) << bitIndex)
         Else
-            value = value And Not CUInt(1 << bitIndex)
+            value = value And Not (CUInt(1) << bitIndex)
         End If
     End Sub
 
@@ -257,22 +257,22 @@ Friend Module SerializationHelper
     End Sub
 
     Public Sub WriteElement(ByVal xmlDoc As XmlWriter, ByVal xmlName As String, ByVal eDataValue As List(Of Byte), Optional ByVal seperator As String = Nothing)
-        Dim xmlValue As String = If(eDataValue IsNot Nothing, ArrayOps.JoinFormatted(Of Byte)(eDataValue.ToArray, seperator, "X"), "")
+        Dim xmlValue As String = If(eDataValue IsNot Nothing, ArrayOps.JoinFormatted(Of Byte)(eDataValue.ToArray, "X", seperator), "")
         xmlDoc.WriteElementString(xmlName, xmlValue)
     End Sub
 
     Public Sub WriteElement(ByVal xmlDoc As XmlWriter, ByVal xmlName As String, ByVal eDataValue As List(Of UInt16), Optional ByVal seperator As String = Nothing)
-        Dim xmlValue As String = If(eDataValue IsNot Nothing, ArrayOps.JoinFormatted(Of UInt16)(eDataValue.ToArray, seperator, "X"), "")
+        Dim xmlValue As String = If(eDataValue IsNot Nothing, ArrayOps.JoinFormatted(Of UInt16)(eDataValue.ToArray, "X", seperator), "")
         xmlDoc.WriteElementString(xmlName, xmlValue)
     End Sub
 
     Public Sub WriteElement(ByVal xmlDoc As XmlWriter, ByVal xmlName As String, ByVal eDataValue As List(Of UInt32), Optional ByVal seperator As String = Nothing)
-        Dim xmlValue As String = If(eDataValue IsNot Nothing, ArrayOps.JoinFormatted(Of UInt32)(eDataValue.ToArray, seperator, "X"), "")
+        Dim xmlValue As String = If(eDataValue IsNot Nothing, ArrayOps.JoinFormatted(Of UInt32)(eDataValue.ToArray, "X", seperator), "")
         xmlDoc.WriteElementString(xmlName, xmlValue)
     End Sub
 
     Public Sub WriteElement(ByVal xmlDoc As XmlWriter, ByVal xmlName As String, ByVal eDataValue As List(Of UInt64), Optional ByVal seperator As String = Nothing)
-        Dim xmlValue As String = If(eDataValue IsNot Nothing, ArrayOps.JoinFormatted(Of UInt64)(eDataValue.ToArray, seperator, "X"), "")
+        Dim xmlValue As String = If(eDataValue IsNot Nothing, ArrayOps.JoinFormatted(Of UInt64)(eDataValue.ToArray, "X", seperator), "")
         xmlDoc.WriteElementString(xmlName, xmlValue)
     End Sub
 
@@ -353,7 +353,7 @@ Friend Module SerializationHelper
         Do While (index < iDataList.Count)
             Dim tlvItem As ProtocolElement = Nothing
             For Each ValidType As Type In ofType
-                If GetType(ProtocolElement).IsAssignableFrom(ValidType) Then
+                If ValidType.IsInstanceOfType(iDataList.Item(index)) Then
                     tlvItem = iDataList.Item(index)
                     Exit For
                 End If
@@ -376,7 +376,7 @@ Friend Module SerializationHelper
             If index < iDataList.Count Then
                 Dim nextItem As ProtocolElement = Nothing
                 For Each ValidType As Type In ofType
-                    If GetType(ProtocolElement).IsAssignableFrom(ValidType) Then
+                    If ValidType.IsInstanceOfType(iDataList.Item(index)) Then
                         nextItem = iDataList.Item(index)
                         Exit For
                     End If
