@@ -56,7 +56,7 @@ Friend NotInheritable Class SetReaderConfigMessage
 
     Public Overrides ReadOnly Property PayloadSize() As UInt32
         Get
-            Return CUShort(EmbeddedData.ReadInt32(5604) _
+            Return CUInt(EmbeddedData.ReadInt32(5604) _
                     + SerializationHelper.GetSerializedLength(Of ProtocolElement)(Parameters))
         End Get
     End Property
