@@ -507,7 +507,7 @@ Friend NotInheritable Class SglnEpc
 	''' Extracts the SGLN-195 extension from a byte array and returns it as a string
 	''' </summary>
 	Public Shared Function FromBinary(ByVal b As Byte()) As String
-		Dim bcd_str As String = EpcTag.DecodeAscii(b)
+		Dim bcd_str As String
 
 		Try
 			bcd_str = EpcTag.DecodeAscii(b)
