@@ -353,7 +353,7 @@ Friend NotInheritable Class Sgtin198Tag
 
     Public Shared Function DecodeBytes(ByVal bytes As Byte()) As String
 
-        Dim serial As String = EpcTag.DecodeAscii(bytes)
+        Dim serial As String
         Try
             serial = EpcTag.DecodeAscii(bytes)
         Catch ex As Exception
