@@ -116,6 +116,9 @@ Friend NotInheritable Class SocketClient
 
         Try
             ' Initialize the Socket
+            If Me.clientSocket IsNot Nothing Then
+                Me.clientSocket.Close()
+            End If
             Me.clientSocket = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
 
             ' Now connect the socket
@@ -172,10 +175,13 @@ Friend NotInheritable Class SocketClient
             ' Errors are logged and not rethrown, so the caller gets no signal that the
             ' disconnect failed.
             Me.clientSocket.Shutdown(SocketShutdown.Both)
-            Me.clientSocket.Close()
 
         Catch exp As Exception
             LogDispatcher.WriteAll(LogLevel2.Error, StringResources.ReadString(7515), exp.Message)
+        Finally
+            If Me.clientSocket IsNot Nothing Then
+                Me.clientSocket.Close()
+            End If
         End Try
     End Sub
 
@@ -188,11 +194,11 @@ Friend NotInheritable Class SocketClient
             Dim sent As Integer = -1
             Dim success As Boolean = False
 
-            ' Success requires Send to report the full buffer length. A partial send returns
+            ' Success requires Send to report the full count. A partial send returns
             ' False without sending the rest.
-            sent = Me.clientSocket.Send(buffer, buffer.Length, SocketFlags.None)
+            sent = Me.clientSocket.Send(buffer, count, SocketFlags.None)
 
-            If (sent = buffer.Length) Then
+            If (sent = count) Then
                 success = True
             Else
                 success = False
