@@ -84,11 +84,17 @@ Friend Module SocketHelpers
             ' resolve hostname
             Dim addresses = System.Net.Dns.GetHostEntry(host).AddressList
 
-            ' Take the first address listed
+            ' Take the first address listed that matches the socket's address family
             If addresses IsNot Nothing AndAlso addresses.Length > 0 Then
-                ' Only the first resolved address is tried. There is no fallback to the
-                ' others.
+                ' Only one resolved address is tried. There is no fallback to the
+                ' others. Without a family match, the first address listed is used.
                 address = addresses(0)
+                For Each candidate As IPAddress In addresses
+                    If candidate.AddressFamily = socket.AddressFamily Then
+                        address = candidate
+                        Exit For
+                    End If
+                Next
             End If
         End If
 
