@@ -88,8 +88,9 @@ Friend MustInherit Class ThreadedWorker
     ''' OnStopped runs on the caller's thread, not the worker's.
     ''' </summary>
     Private Sub SignalStop()
-        If Not _stopSignal Is Nothing Then
-            Dim signaled As Boolean = _stopSignal.[Set]()
+        Dim signal As System.Threading.ManualResetEvent = _stopSignal
+        If Not signal Is Nothing Then
+            Dim signaled As Boolean = signal.[Set]()
             OnStopped()
         End If
     End Sub
