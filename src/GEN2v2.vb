@@ -105,7 +105,7 @@ Friend NotInheritable Class GetSupportedVersionResponse
 		Get
 			' The fixed part covers the two 16-bit version fields. Versions adds its own
 			' serialized length.
-			Return CUShort(EmbeddedData.ReadInt32(5428) + SerializationHelper.GetSerializedLength(CType(Versions, ProtocolElement)))
+			Return CUInt(EmbeddedData.ReadInt32(5428) + SerializationHelper.GetSerializedLength(CType(Versions, ProtocolElement)))
 		End Get
 	End Property
 #End Region
@@ -178,7 +178,7 @@ Friend NotInheritable Class GetReaderCapabilities
 
 	Public Overrides ReadOnly Property PayloadSize() As UInteger
 		Get
-			Return CUShort(EmbeddedData.ReadInt32(5436) + SerializationHelper.GetSerializedLength(Of ProtocolElement)(Capabilities))
+			Return CUInt(EmbeddedData.ReadInt32(5436) + SerializationHelper.GetSerializedLength(Of ProtocolElement)(Capabilities))
 		End Get
 	End Property
 #End Region

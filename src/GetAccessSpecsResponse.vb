@@ -49,7 +49,7 @@ Friend NotInheritable Class GetAccessSpecsResponse
     Public Overrides ReadOnly Property PayloadSize As UInt32
         Get
             ' The total is the status size plus the summed size of every spec in the list.
-            Return CUShort(SerializationHelper.GetSerializedLength(Payload) + _
+            Return CUInt(SerializationHelper.GetSerializedLength(Payload) + _
             SerializationHelper.GetSerializedLength(Of ProtocolElement)(AccessSpecs))
         End Get
     End Property

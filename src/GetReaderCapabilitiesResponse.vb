@@ -40,7 +40,7 @@ Friend NotInheritable Class GetReaderCapabilitiesResponse
     Public Overrides ReadOnly Property PayloadSize As UInt32
         Get
             ' The size is the sum of the same two parts WriteBody emits, in the same order.
-            Return CUShort(SerializationHelper.GetSerializedLength(Status) + SerializationHelper.GetSerializedLength(Parameters))
+            Return CUInt(SerializationHelper.GetSerializedLength(Status) + SerializationHelper.GetSerializedLength(Parameters))
         End Get
     End Property
 

@@ -59,7 +59,7 @@ Friend NotInheritable Class GetReaderConfigMessage
 
     Public Overrides ReadOnly Property PayloadSize() As UInt32
         Get
-            Return CUShort(EmbeddedData.ReadInt32(5592) _
+            Return CUInt(EmbeddedData.ReadInt32(5592) _
                     + SerializationHelper.GetSerializedLength(Of ProtocolElement)(Parameters))
         End Get
     End Property

@@ -47,7 +47,7 @@ Friend NotInheritable Class GetReaderConfigResponse
         Get
             ' Status must be assigned before the size is taken or the body is written, because the
             ' message-id constructor leaves it unset.
-            Return CUShort(SerializationHelper.GetSerializedLength(DirectCast(Status, ProtocolElement)) _
+            Return CUInt(SerializationHelper.GetSerializedLength(DirectCast(Status, ProtocolElement)) _
                     + SerializationHelper.GetSerializedLength(Of ProtocolElement)(Parameters))
         End Get
     End Property

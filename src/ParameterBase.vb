@@ -54,9 +54,7 @@ Friend MustInherit Class ParameterBase
 
     Public Overrides ReadOnly Property PayloadSize() As UInteger
         Get
-            ' The result goes through CUShort, so a total above 65535 throws an
-            ' OverflowException.
-            Return CUShort(EmbeddedData.ReadInt32(5736) + BodyLength)
+            Return CUInt(EmbeddedData.ReadInt32(5736) + BodyLength)
         End Get
     End Property
 
