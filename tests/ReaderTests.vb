@@ -35,4 +35,22 @@ Public Class ReaderTests
         End Try
     End Sub
 
+    ' LLRP strings that the reader messages write: the length prefix counts the UTF-8 bytes that
+    ' follow, so a non-ASCII character does not shift every later field.
+    <Fact>
+    Public Sub MessageStringPrefixCountsUtf8Bytes()
+        Dim writer As New Epc.PacketWriter()
+        writer.Write("é")
+        Assert.Equal(New Byte() {0, 2, &HC3, &HA9}, writer.ToArray2())
+    End Sub
+
+    ' The GRAI-170 partition table that decoding a reported GRAI tag rests on: company prefix and
+    ' asset type share 12 digits and 44 bits.
+    <Fact>
+    Public Sub GraiPartitionSplitsTwelveDigitsAnd44Bits()
+        Assert.Equal(9999999UL, Epc.GraiTag.CalculateCompanyPrefixLimit(5))
+        Assert.Equal(99999UL, Epc.GraiTag.CalculateAssetNumberLimit(5))
+        Assert.Equal(4, Epc.GraiTag.GetAssetNumberBits(0))
+    End Sub
+
 End Class
