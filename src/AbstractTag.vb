@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Minimal abstract base class for Mellelio RFID tags.
 ''' </summary>
-<System.CLSCompliant(False), LicenseInfo("{ToString(),nq}")> _
+<System.CLSCompliant(False), DebuggerDisplay("{ToString(),nq}")> _
 Friend MustInherit Class MellelioTag
     Inherits NonEpcTag
     Public Const SchemeName3 As String = "mellelio"

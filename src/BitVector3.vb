@@ -5,7 +5,7 @@ Imports System.Text.RegularExpressions
 ''' Bit vector made of a 16 bit header word and a list of data words.
 ''' </summary>
 <CLSCompliant(False)> _
-<LicenseInfo("{ToString(),nq}")> _
+<DebuggerDisplay("{ToString(),nq}")> _
 Friend Class BitVector3
 Implements IComparable, IComparable(Of BitVector3), IEquatable(Of BitVector3)
 

@@ -7,7 +7,7 @@ Imports System.Xml
 ''' Subclasses supply the name, type code, value length and the value's read, write and XML code.
 ''' </summary>
 <CLSCompliant(False)>
-<LicenseInfo("{ToString(),nq}")>
+<DebuggerDisplay("{ToString(),nq}")>
 Friend MustInherit Class ProtocolElement
 
 #Region "Attributes"

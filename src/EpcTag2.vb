@@ -6,7 +6,7 @@ Imports System.Text.RegularExpressions
 ''' ToString falls back to BuildUrn.
 ''' </summary>
 <CLSCompliant(False)> _
-<LicenseInfo("{ToString(),nq}")> _
+<DebuggerDisplay("{ToString(),nq}")> _
 Friend Class EpcTag2
     Inherits BitVector3
 

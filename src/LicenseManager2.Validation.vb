@@ -350,7 +350,7 @@ Partial Public Class LicenseManager2
                     ' The handle name ends in ProductId, so instances of the same product contend
                     ' for it. If it is not obtained within the wait, or creating it throws, the
                     ' license stream is closed and the status bit is set.
-                    Me.Notifier = New NamedWaitHandle(Me.MajorVersion, Me.MajorVersion, StringResources.ReadString(40820) & Me.ProductId)
+                    Me.Notifier = New Semaphore(Me.MajorVersion, Me.MajorVersion, StringResources.ReadString(40820) & Me.ProductId)
 
                     If Not Me.Notifier.WaitOne(EmbeddedData.ReadInt32(25075), EmbeddedData.ReadInt32(25079) <> 0) Then
                         Me.CloseLicenseStream(EmbeddedData.ReadInt32(25083) <> 0)

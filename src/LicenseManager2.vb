@@ -41,7 +41,7 @@ Partial Public Class LicenseManager2
     Private TrialStart As TickTimer
     Private LockChanged As EventHandler
     Private LastTimer As TickTimer
-    Private Notifier As NamedWaitHandle
+    Private Notifier As Threading.Semaphore
     Friend Status As LicenseHost
     Private QuotaData As TrialTracker
     Private CurrentSession As SettingsStore

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Text
 Imports System.Xml
 
-<LicenseInfo("{ToString(),nq}")> _
+<DebuggerDisplay("{ToString(),nq}")> _
 <CLSCompliant(False)> _
 Friend MustInherit Class ProtocolMessage
 
