@@ -148,10 +148,10 @@ Friend NotInheritable Class FirstSeenUtcField
     ''' </summary>
     Public ReadOnly Property Timestamp() As DateTime
         Get
-            ' RawTimestamp is handed to FromUnixMilliseconds, so it is treated as
-            ' milliseconds. A raw value of 1500 is 1.5 seconds after the epoch that helper
+            ' RawTimestamp is handed to FromUnixMicroseconds, so it is treated as
+            ' microseconds. A raw value of 1500 is 1.5 milliseconds after the epoch that helper
             ' uses.
-            Return SerializationHelper.FromUnixMilliseconds(RawTimestamp)
+            Return SerializationHelper.FromUnixMicroseconds(RawTimestamp)
         End Get
     End Property
 
@@ -321,7 +321,7 @@ Friend NotInheritable Class LastSeenUtcField
     ''' </summary>
     Public ReadOnly Property Timestamp() As DateTime
         Get
-            Return SerializationHelper.FromUnixMilliseconds(RawTimestamp)
+            Return SerializationHelper.FromUnixMicroseconds(RawTimestamp)
         End Get
     End Property
 

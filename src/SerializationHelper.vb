@@ -14,9 +14,9 @@ Friend Module SerializationHelper
 
 #Region "String Formatting & Date Time Conversion"
 
-    Public Function FromUnixMilliseconds(ByVal epochSeconds As ULong) As DateTime
+    Public Function FromUnixMicroseconds(ByVal microseconds As ULong) As DateTime
         Dim time As New DateTime(1970, 1, 1, 0, 0, 0, DateTimeKind.Utc)
-        Dim ms As Double = CDbl(epochSeconds) / 1000
+        Dim ms As Double = CDbl(microseconds) / 1000
 
         Return time.AddMilliseconds(ms)
     End Function

@@ -47,7 +47,7 @@ Friend NotInheritable Class UtcTimestampElement : Inherits WideElement
     Public ReadOnly Property Timestamp As DateTime
         Get
             ' Converted on every access. Changing Value changes the result.
-            Return SerializationHelper.FromUnixMilliseconds(Me.Value)
+            Return SerializationHelper.FromUnixMicroseconds(Me.Value)
         End Get
     End Property
 
