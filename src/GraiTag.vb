@@ -95,7 +95,7 @@ Friend NotInheritable Class GraiTag
     ''' <summary>
     ''' Minimum value of the company prefix
     ''' </summary>
-    Public Const MinSerialNumber As ULong = 0
+    Public Const MinCompanyPrefix As ULong = 0
 
     ''' <summary>
     ''' Minimum value of the asset type
@@ -185,7 +185,7 @@ Friend NotInheritable Class GraiTag
         ' The partition must be set before the company prefix and asset type. Their positions
         ' and limits depend on it, and changing it resets both to zero.
         Me.PartitionValue = partition
-        Me.SerialNumber = companyPrefix
+        Me.CompanyPrefix = companyPrefix
         Me.AssetNumber = assetType
         Me.SerialString = serial
     End Sub
@@ -225,16 +225,16 @@ Friend NotInheritable Class GraiTag
     ''' </summary>
     Public Property PartitionValue As Byte
         Get
-            Return CByte(Me.GetField("([0-9]{12}\.|[0-9]{11}\.[0-9]{1}|[0-9]{10}\.[0-9]{2}|[0-9]{9}\.[0-9]{3}|[0-9]{8}\.[0-9]{4}|[0-9]{7}\.[0-9]{5}|[0-9]{6}\.[0-9]{6})", 0, 7, MinSerialNumber, 99))
+            Return CByte(Me.GetField("([0-9]{12}\.|[0-9]{11}\.[0-9]{1}|[0-9]{10}\.[0-9]{2}|[0-9]{9}\.[0-9]{3}|[0-9]{8}\.[0-9]{4}|[0-9]{7}\.[0-9]{5}|[0-9]{6}\.[0-9]{6})", 0, 7, MinCompanyPrefix, 99))
         End Get
         Protected Set(ByVal value As Byte)
             ' Prefix and asset type are zeroed before the new partition is written, because
             ' their bit positions and limits are read from PartitionValue. Setting the same
             ' partition again changes nothing and keeps both values.
             If value <> Me.PartitionValue Then
-                Me.SerialNumber = MinAssetNumber
+                Me.CompanyPrefix = MinAssetNumber
                 Me.AssetNumber = MinAssetNumber
-                Me.SetField("([0-9]{12}\.|[0-9]{11}\.[0-9]{1}|[0-9]{10}\.[0-9]{2}|[0-9]{9}\.[0-9]{3}|[0-9]{8}\.[0-9]{4}|[0-9]{7}\.[0-9]{5}|[0-9]{6}\.[0-9]{6})", 0, 7, MinSerialNumber, 99, CULng(value))
+                Me.SetField("([0-9]{12}\.|[0-9]{11}\.[0-9]{1}|[0-9]{10}\.[0-9]{2}|[0-9]{9}\.[0-9]{3}|[0-9]{8}\.[0-9]{4}|[0-9]{7}\.[0-9]{5}|[0-9]{6}\.[0-9]{6})", 0, 7, MinCompanyPrefix, 99, CULng(value))
             End If
         End Set
     End Property
@@ -242,14 +242,14 @@ Friend NotInheritable Class GraiTag
     ''' <summary>
     ''' GS1 Company Prefix
     ''' </summary>
-    Public Property SerialNumber As ULong
+    Public Property CompanyPrefix As ULong
         Get
             ' Position and limit both come from the current partition, so this field moves
             ' whenever the partition changes.
-            Return Me.GetField("([0-9]{12}\.|[0-9]{11}\.[0-9]{1}|[0-9]{10}\.[0-9]{2}|[0-9]{9}\.[0-9]{3}|[0-9]{8}\.[0-9]{4}|[0-9]{7}\.[0-9]{5}|[0-9]{6}\.[0-9]{6})", TotalBitLength, TotalBitLength - CompanyPrefixBitLength, MinSerialNumber, CompanyPrefixLimit)
+            Return Me.GetField("([0-9]{12}\.|[0-9]{11}\.[0-9]{1}|[0-9]{10}\.[0-9]{2}|[0-9]{9}\.[0-9]{3}|[0-9]{8}\.[0-9]{4}|[0-9]{7}\.[0-9]{5}|[0-9]{6}\.[0-9]{6})", TotalBitLength, TotalBitLength - CompanyPrefixBitLength, MinCompanyPrefix, CompanyPrefixLimit)
         End Get
         Set(ByVal value As ULong)
-            Me.SetField("([0-9]{12}\.|[0-9]{11}\.[0-9]{1}|[0-9]{10}\.[0-9]{2}|[0-9]{9}\.[0-9]{3}|[0-9]{8}\.[0-9]{4}|[0-9]{7}\.[0-9]{5}|[0-9]{6}\.[0-9]{6})", TotalBitLength, TotalBitLength - CompanyPrefixBitLength, MinSerialNumber, CompanyPrefixLimit, value)
+            Me.SetField("([0-9]{12}\.|[0-9]{11}\.[0-9]{1}|[0-9]{10}\.[0-9]{2}|[0-9]{9}\.[0-9]{3}|[0-9]{8}\.[0-9]{4}|[0-9]{7}\.[0-9]{5}|[0-9]{6}\.[0-9]{6})", TotalBitLength, TotalBitLength - CompanyPrefixBitLength, MinCompanyPrefix, CompanyPrefixLimit, value)
         End Set
     End Property
 
@@ -351,7 +351,7 @@ Friend NotInheritable Class GraiTag
         Dim result As String
         ' The digit count is appended to a format string from the resources, so the printed
         ' width follows the partition.
-        result = SerialNumber.ToString(StringResources.ReadString(26633) & prefixDigits.ToString()) & "."
+        result = CompanyPrefix.ToString(StringResources.ReadString(26633) & prefixDigits.ToString()) & "."
         ' With a 12-digit prefix no asset digits are printed, giving "prefix..serial". The
         ' 12-digit alternative of the partition pattern accepts this.
         If assetDigits > 0 Then
