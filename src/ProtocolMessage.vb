@@ -12,7 +12,7 @@ Friend MustInherit Class ProtocolMessage
 
 	Protected MessageCategory As Byte
 	Protected CommandCode As Byte
-	Protected PayloadLength As UInteger
+	Protected TransactionNumber As UInteger
 	Protected Shared ValidateChecksums As Boolean
 #End Region
 
@@ -28,12 +28,12 @@ Friend MustInherit Class ProtocolMessage
 
 #Region " Constructors "
 	''' <summary>
-	''' PayloadLength holds the message id, not a size. ReadHeader fills it from the id field,
-	''' WriteHeader writes it last, and Length exposes it.
+	''' ReadHeader fills TransactionNumber from the id field, WriteHeader writes it last, and
+	''' TransactionId exposes it.
 	''' </summary>
 	Public Sub New(ByVal messageID As UInteger)
 		Me.New()
-		PayloadLength = messageID
+		TransactionNumber = messageID
 	End Sub
 
 	''' <summary>
@@ -43,7 +43,7 @@ Friend MustInherit Class ProtocolMessage
 	Protected Sub New()
 		MessageCategory = CByte(EmbeddedData.ReadInt32(5400))
 		CommandCode = CByte(EmbeddedData.ReadInt32(5404))
-		PayloadLength = CUInt(EmbeddedData.ReadInt32(5408))
+		TransactionNumber = CUInt(EmbeddedData.ReadInt32(5408))
 	End Sub
 #End Region
 
@@ -64,12 +64,12 @@ Friend MustInherit Class ProtocolMessage
 		End Get
 	End Property
 
-	Public Property Length() As UInteger
+	Public Property TransactionId() As UInteger
 		Get
-			Return PayloadLength
+			Return TransactionNumber
 		End Get
 		Set(ByVal value As UInteger)
-			PayloadLength = value
+			TransactionNumber = value
 		End Set
 	End Property
 
@@ -132,7 +132,7 @@ Friend MustInherit Class ProtocolMessage
 	Public Sub WriteXml(ByVal xml As XmlWriter)
 		xml.WriteStartElement(Name)
 		xml.WriteAttributeString(StringResources.ReadString(490), Command.ToString())
-		xml.WriteAttributeString(StringResources.ReadString(10230), Length.ToString())
+		xml.WriteAttributeString(StringResources.ReadString(10230), TransactionId.ToString())
 		WriteXmlBody(xml)
 		xml.WriteEndElement()
 	End Sub
@@ -148,7 +148,7 @@ Friend MustInherit Class ProtocolMessage
 		args(EmbeddedData.ReadInt32(5284)) = Command
 		args(EmbeddedData.ReadInt32(5288)) = ProtocolCode
 		args(EmbeddedData.ReadInt32(5292)) = TotalLength
-		args(EmbeddedData.ReadInt32(5296)) = Length
+		args(EmbeddedData.ReadInt32(5296)) = TransactionId
 		Return String.Format(format, args)
 	End Function
 
@@ -186,7 +186,7 @@ Friend MustInherit Class ProtocolMessage
 		' previous header values in place.
 		MessageCategory = version
 		CommandCode = commandValue
-		PayloadLength = messageId
+		TransactionNumber = messageId
 		messageLength = totalSize
 	End Sub
 
@@ -199,7 +199,7 @@ Friend MustInherit Class ProtocolMessage
 		header = header Or CUShort((ProtocolCode And EmbeddedData.ReadInt32(5356)) << EmbeddedData.ReadInt32(5360))
 		writer.Write(header)
 		writer.Write(TotalLength)
-		writer.Write(PayloadLength)
+		writer.Write(TransactionNumber)
 	End Sub
 
 	''' <summary>

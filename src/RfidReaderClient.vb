@@ -257,7 +257,7 @@ Friend NotInheritable Class RfidReaderClient
     ''' Sends an LLRP Close Connection request to the LLRP Reader for use prior to shutdown operations.
     ''' </summary>
     Public Function QueryCapabilities() As Boolean
-        ' SendRequest overwrites the message's Length with the next transaction ID before sending.
+        ' SendRequest overwrites the message's TransactionId with the next one before sending.
         Return Me.SendRequest(New CloseConnectionMessage(CUInt(EmbeddedData.ReadInt32(4712))), Nothing)
     End Function
     ''' <summary>
@@ -318,7 +318,7 @@ Friend NotInheritable Class RfidReaderClient
         Dim errorMsg As ErrorMessage = Nothing
         'Prepare the return result as false
         Dim result As Boolean = 0
-        ' SendRequest assigns Length from NextTransactionId before sending, whatever the
+        ' SendRequest assigns TransactionId from NextTransactionId before sending, whatever the
         ' constructor stored.
         Dim request As New GetReaderCapabilities(Me._transactionId, category)
         If (Me.SendRequest(Of GetReaderCapabilitiesResponse)(request, response, DirectCast(errorMsg, ErrorMessage)) = True) Then
@@ -601,7 +601,7 @@ Friend NotInheritable Class RfidReaderClient
     ''' <remarks>Under error conditions the response will be an ErrorMessage object.</remarks>
     Public Function SendRequest(ByVal request As ProtocolMessage, ByRef response As ProtocolMessage) As Boolean
         'Load the LLRP message with the next available transaction ID
-        request.Length = Me.NextTransactionId
+        request.TransactionId = Me.NextTransactionId
         'Initializes the return buffer
         response = Nothing
         'Sends the message to the LLRP Reader and awaits a response
@@ -614,8 +614,8 @@ Friend NotInheritable Class RfidReaderClient
     ''' <returns>True when the message was sent.</returns>
     Public Function SendRequestNoResponse(ByVal request As ProtocolMessage) As Boolean
         'Populates the transaction ID of the message
-        request.Length = Me.NextTransactionId
-        ' Length receives the transaction ID here too, so fire-and-forget messages also advance
+        request.TransactionId = Me.NextTransactionId
+        ' TransactionId is assigned here too, so fire-and-forget messages also advance
         ' the counter.
         Return Me.TransmitMessage(request)
     End Function
@@ -654,10 +654,10 @@ Friend NotInheritable Class RfidReaderClient
                 Select Case Me.TryReceiveMessage(response, EmbeddedData.ReadInt32(4976))
                     Case True
                         'Skip replies left over from earlier requests
-                        While response.Length <> request.Length AndAlso Me.TryReceiveMessage(response, EmbeddedData.ReadInt32(4976))
+                        While response.TransactionId <> request.TransactionId AndAlso Me.TryReceiveMessage(response, EmbeddedData.ReadInt32(4976))
                         End While
                         'Verify that the result returned is for the same transaction ID as the request
-                        If Not response Is Nothing AndAlso response.Length = request.Length Then
+                        If Not response Is Nothing AndAlso response.TransactionId = request.TransactionId Then
                             result = 1
                         End If
                     Case Else
@@ -666,7 +666,7 @@ Friend NotInheritable Class RfidReaderClient
             Else
                 ' Reached only when the transport failed to send. Receive timeouts are logged in
                 ' TryReceiveMessage.
-                Trace.WriteLine("No response found for transaction ID " & request.Length & " after timeout.")
+                Trace.WriteLine("No response found for transaction ID " & request.TransactionId & " after timeout.")
             End If
         Catch ex As Exception
             Trace.WriteLine(ex, "StandardDAL.ReadSingle")
@@ -769,7 +769,7 @@ Friend NotInheritable Class RfidReaderClient
                     ' subscriber delays or prevents the ack.
                     RaiseEvent KeepAliveReceived(Me)
                     'Acknowledge the keep-alive
-                    Me.TransmitMessage(New KeepAliveAck(message.Length))
+                    Me.TransmitMessage(New KeepAliveAck(message.TransactionId))
             End Select
         Catch ex As Exception
             'No action
