@@ -1,5 +1,5 @@
 ' Stand-in for the hidden data block that the library reads its numeric constants from.
-' The real block is not part of the source and is not decoded or rebuilt here (GAPS.md §0):
+' The real block is not part of the source and is not decoded or rebuilt here:
 ' every read answers its neutral value whatever the offset, 0 for numbers, and CopyBlock
 ' leaves the buffer as it is.
 Friend NotInheritable Class EmbeddedData

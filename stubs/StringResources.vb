@@ -1,5 +1,5 @@
 ' Stand-in for the hidden string table that the library reads its texts from.
-' The real table is not part of the source and is not decoded or rebuilt here (GAPS.md §0):
+' The real table is not part of the source and is not decoded or rebuilt here:
 ' every read answers String.Empty whatever the offset.
 Friend NotInheritable Class StringResources
 
