@@ -236,7 +236,7 @@ Friend NotInheritable Class DoD96Tag
 	''' <summary>Decodes a Department Of Defence-96 Binary URI.</summary>
 	''' <param name="uri">The Department Of Defence-96 Binary URI to decode.</param>
 	''' <exception cref="NamedResolverException">Thrown when the parameter value is not a valid instance.</exception>
-	Public Overloads Shared Function Parse7(ByVal uri As String) As EpcTag
+	Public Overloads Shared Function Parse(ByVal uri As String) As EpcTag
 
 		' Validate the input: ...
 		If Regex.Match(uri, StringResources.ReadString(22385)).Success = True Then

@@ -227,7 +227,7 @@ Friend Class EpcTag2
     ''' Creates a tag from the supplied raw URI string.
     ''' </summary>
     ''' <param name="uri"></param>
-    Public Shared Function Parse2(ByVal uri As String) As EpcTag2
+    Public Shared Shadows Function Parse(ByVal uri As String) As EpcTag2
 
         ' The raw form without the URN prefix is given.
         If Regex.IsMatch(uri, StringResources.ReadString(23018)) OrElse Regex.IsMatch(uri, StringResources.ReadString(23182)) Then
@@ -291,7 +291,7 @@ Friend Class EpcTag2
         ' length errors from Initialize. All of them give False with result = Nothing.
         Try
 
-            result = Parse2(uri)
+            result = Parse(uri)
             Return True
 
         Catch ex As Exception

@@ -391,7 +391,7 @@ Friend NotInheritable Class Gdti96Tag
         Return BitVector3.Compare(obj1, obj2)
     End Function
 
-    Public Shared Shadows Function Parse6(ByVal pUriRepresentation As String) As EpcTag
+    Public Shared Shadows Function Parse(ByVal pUriRepresentation As String) As EpcTag
 
         ' Regex.Match throws ArgumentNullException for a null input. Any other text that does not
         ' match ends in a NamedResolverException carrying the input.

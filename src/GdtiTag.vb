@@ -211,7 +211,7 @@ Friend NotInheritable Class GdtiTag
 		Dim documentDigits As Integer = EmbeddedData.ReadInt32(10540) - CompanyPrefixDigits
 		Dim result As String = CompanyPrefix.ToString(StringResources.ReadString(26633) & prefixDigits.ToString()) & StringResources.ReadString(2903)
 		' When the partition leaves no document digits, only the separator is written, giving an
-		' empty segment that Parse10 accepts.
+		' empty segment that Parse accepts.
 		If documentDigits > EmbeddedData.ReadInt32(10544) Then
 			result &= SerialNumber.ToString(StringResources.ReadString(26633) & documentDigits.ToString())
 		End If
@@ -241,7 +241,7 @@ Friend NotInheritable Class GdtiTag
 
 #End Region
 
-	Public Shared Function Parse10(ByVal uri As String) As EpcTag
+	Public Shared Shadows Function Parse(ByVal uri As String) As EpcTag
 		' The split and indexing below have no bounds checks; they rely on this pattern having
 		' fixed the shape of the URI. Anything else throws NamedResolverException carrying the
 		' URI.

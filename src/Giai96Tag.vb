@@ -156,7 +156,7 @@ Friend NotInheritable Class Giai96Tag
     ''' <summary>
     ''' A címke-reprezentációból előállítás.
     ''' </summary>
-    Public Shared Function Parse(ByVal uri As String) As EpcTag
+    Public Shared Shadows Function Parse(ByVal uri As String) As EpcTag
         ' A null uri makes Regex.Match throw ArgumentNullException. A non-matching string
         ' throws NamedResolverException carrying the uri.
         If Regex.Match(uri, StringResources.ReadString(28146)).Success Then

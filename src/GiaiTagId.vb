@@ -219,7 +219,7 @@ Friend NotInheritable Class GiaiTagId
         Return BitVector3.Compare(epc1, epc2)
     End Function
 
-    Public Shared Function Parse14(ByVal urnEpcRepresentation As String) As EpcTag
+    Public Shared Shadows Function Parse(ByVal urnEpcRepresentation As String) As EpcTag
         ' Throws NamedResolverException for any input the pattern rejects, so the element
         ' indexes below assume a matched URI.
         If Regex.Match(urnEpcRepresentation, StringResources.ReadString(27478)).Success Then
@@ -242,7 +242,7 @@ Friend NotInheritable Class GiaiTagId
 
             ' The constructor applies the partition before the serial and asset text, so the
             ' parsed values survive the partition reset.
-            Parse14 = New GiaiTagId(lfilter, lpartition, lserial, lassettype)
+            Parse = New GiaiTagId(lfilter, lpartition, lserial, lassettype)
         Else
             Throw New NamedResolverException(StringResources.ReadString(26334), urnEpcRepresentation)
         End If

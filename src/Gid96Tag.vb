@@ -177,7 +177,7 @@ Imports System.Text.RegularExpressions
         ' NOTE: Make sure to use the correct overload
         Return BitVector3.Compare(left, right)
     End Function
-    Public Shared Shadows Function Parse4(ByVal tagUri As String) As EpcTag
+    Public Shared Shadows Function Parse(ByVal tagUri As String) As EpcTag
         ' The pattern is anchored at both ends and is case-sensitive, so only the lowercase
         ' "gid-96" scheme matches. A null tagUri makes Regex.Match throw before any parsing.
         If Regex.Match(tagUri, Gid96Tag.UriPattern).Success Then

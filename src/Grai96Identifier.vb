@@ -220,7 +220,7 @@ Imports System.Text.RegularExpressions
     ' partition.
     idrefUri = part.ToString(StringResources.ReadString(26633) & idref.ToString()) & StringResources.ReadString(2903)
     ' When cnpref does not exceed the threshold, the serial is left out. The text then has
-    ' nothing between the two separators, and Parse3 handles that empty field.
+    ' nothing between the two separators, and Parse handles that empty field.
     If cnpref > EmbeddedData.ReadInt32(12756) Then
       part = SerialNumber
       idrefUri &= part.ToString(StringResources.ReadString(26633) & cnpref.ToString())
@@ -255,7 +255,7 @@ Imports System.Text.RegularExpressions
   End Function
 
 
-  Public Shared Function Parse3(uri As String) As EpcTag
+  Public Shared Shadows Function Parse(uri As String) As EpcTag
     ' The conversions below depend on this match. Text that matches but overflows Byte or ULong
     ' makes CByte or CULng throw an overflow error instead of NamedResolverException.
     If Regex.Match(uri, StringResources.ReadString(29303)).Success Then
@@ -355,7 +355,7 @@ Imports System.Text.RegularExpressions
 
 
   Protected Shared Function GetSerialLengthForPartition(ByVal serialLength As Integer) As Byte
-    ' This is the inverse of the length lookup used by Parse3: a fixed total minus the digit
+    ' This is the inverse of the length lookup used by Parse: a fixed total minus the digit
     ' count, cast to Byte. A count larger than the total makes CByte throw.
     Return CByte(EmbeddedData.ReadInt32(12860) - serialLength)
   End Function

@@ -397,7 +397,7 @@ Friend NotInheritable Class GraiTag
 
 #Region "Validity Check, Parse, and Compact Binary Encoding Methods"
 
-    Public Shared Shadows Function Parse9(ByVal uri As String) As EpcTag
+    Public Shared Shadows Function Parse(ByVal uri As String) As EpcTag
         ' The pattern is anchored at both ends and is case-sensitive, so only the upper-case
         ' SchemeName7 prefix is accepted.
         If Regex.Match(uri, "^" & SchemeName7 & ":[0-7]\.([0-9]{12}\.|[0-9]{11}\.[0-9]{1}|[0-9]{10}\.[0-9]{2}|[0-9]{9}\.[0-9]{3}|[0-9]{8}\.[0-9]{4}|[0-9]{7}\.[0-9]{5}|[0-9]{6}\.[0-9]{6})\.([!""%-/0-9:-?A-Z_a-z]{1,16})$").Success Then

@@ -78,7 +78,7 @@ Friend NotInheritable Class Gsrn96Tag
     ''' </summary>
     ''' <param name="prn">A Uniform Resource Name (URN).</param>
     ''' <returns>A GSRN object.</returns>
-    Public Shared Function Parse13(prn As String) As EpcTag
+    Public Shared Shadows Function Parse(prn As String) As EpcTag
         ' Regex.Match throws ArgumentNullException on a null URN. Input that fails the pattern
         ' falls through to the NamedResolverException below, so the CByte and CULng conversions
         ' only ever see strings the pattern accepted.

@@ -135,20 +135,20 @@ Friend NotInheritable Class PacketFactory
             ' If the split gives too few fields, this index throws IndexOutOfRangeException.
             Select Case csData(EmbeddedData.ReadInt32(10136))
 
-                Case StringResources.ReadString(25966) : Return Gdti96Tag.Parse6(response)
-                Case StringResources.ReadString(25981) : Return Gsrn96Tag.Parse13(response)
-                Case StringResources.ReadString(22827) : Return DoD96Tag.Parse7(response)
-                Case StringResources.ReadString(25996) : Return Sgtin96.Parse8(response)
+                Case StringResources.ReadString(25966) : Return Gdti96Tag.Parse(response)
+                Case StringResources.ReadString(25981) : Return Gsrn96Tag.Parse(response)
+                Case StringResources.ReadString(22827) : Return DoD96Tag.Parse(response)
+                Case StringResources.ReadString(25996) : Return Sgtin96.Parse(response)
                 Case StringResources.ReadString(26013) : Return Sscc96Tag.ParseUri(response)
-                Case StringResources.ReadString(26028) : Return Sgln96Tag.Parse5(response)
-                Case StringResources.ReadString(26043) : Return Grai96Identifier.Parse3(response)
+                Case StringResources.ReadString(26028) : Return Sgln96Tag.Parse(response)
+                Case StringResources.ReadString(26043) : Return Grai96Identifier.Parse(response)
                 Case StringResources.ReadString(26058) : Return Giai96Tag.Parse(response)
-                Case StringResources.ReadString(26073) : Return Gid96Tag.Parse4(response)
+                Case StringResources.ReadString(26073) : Return Gid96Tag.Parse(response)
                 Case StringResources.ReadString(26086) : Return Sgtin198Tag.ParseUri(response)
-                Case StringResources.ReadString(26105) : Return GraiTag.Parse9(response)
-                Case StringResources.ReadString(26122) : Return GiaiTagId.Parse14(response)
-                Case StringResources.ReadString(26139) : Return SglnEpc.Parse11(response)
-                Case StringResources.ReadString(26156) : Return GdtiTag.Parse10(response)
+                Case StringResources.ReadString(26105) : Return GraiTag.Parse(response)
+                Case StringResources.ReadString(26122) : Return GiaiTagId.Parse(response)
+                Case StringResources.ReadString(26139) : Return SglnEpc.Parse(response)
+                Case StringResources.ReadString(26156) : Return GdtiTag.Parse(response)
                 Case Else
                     ' Known layout but unknown scheme name. This message differs from the one
                     ' for text that fails the pattern.

@@ -195,7 +195,7 @@ Friend NotInheritable Class PlacardIdentifier
     ''' <summary> Parses a PlacardIdentifier from the given string.</summary>
     ''' <param name="value">The string representation.</param>
     ''' <returns> A PlacardIdentifier instance, or null if the value could not be parsed.</returns>
-    Public Shared Function Parse12(ByVal value As String) As PlacardIdentifier
+    Public Shared Shadows Function Parse(ByVal value As String) As PlacardIdentifier
         ' Null or empty returns Nothing without calling the parser.
         If String.IsNullOrEmpty(value) Then
             Return Nothing

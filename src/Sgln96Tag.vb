@@ -221,7 +221,7 @@ Imports System.Text.RegularExpressions
 
         myExtendedURI = CompanyPrefix.ToString(StringResources.ReadString(26633) & partitionDigits.ToString) & StringResources.ReadString(2903)
         ' When this length is not above the threshold, the reference is left out and an empty
-        ' field remains between the dots. Parse5 reads that empty field back as a default
+        ' field remains between the dots. Parse reads that empty field back as a default
         ' reference.
         If companyPrefixLength > EmbeddedData.ReadInt32(14244) Then
             myExtendedURI &= ItemReference.ToString(StringResources.ReadString(26633) & companyPrefixLength.ToString)
@@ -253,7 +253,7 @@ Imports System.Text.RegularExpressions
         Return BitVector3.Compare(obj1, obj2)
     End Function
 
-    Public Shared Function Parse5(ByVal uri As String) As EpcTag
+    Public Shared Shadows Function Parse(ByVal uri As String) As EpcTag
         ' Text that does not match is rejected with NamedResolverException before any field
         ' conversion runs.
         If Regex.Match(uri, StringResources.ReadString(30810)).Success Then
@@ -343,7 +343,7 @@ Imports System.Text.RegularExpressions
 
 #Region "Parameter Validation"
     ''' <summary>
-    ''' Despite its name, Parse5 uses this to turn a prefix digit count into a partition number.
+    ''' Despite its name, Parse uses this to turn a prefix digit count into a partition number.
     ''' </summary>
     Protected Shared Function GetSerialPadding(ByVal itemReferenceDigitCount As Integer) As Byte
         Return CByte(EmbeddedData.ReadInt32(14348) - itemReferenceDigitCount)

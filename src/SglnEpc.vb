@@ -313,7 +313,7 @@ Friend NotInheritable Class SglnEpc
 		Dim bit_len As Integer
 
 		bit_len = EmbeddedData.ReadInt32(13780) - CompanyPrefixDigits
-		' Parse11 takes the partition from the length of this text, so the Company Prefix must
+		' Parse takes the partition from the length of this text, so the Company Prefix must
 		' always print with exactly CompanyPrefixDigits characters.
 		company_str = CompanyPrefix.ToString(StringResources.ReadString(26633) & CompanyPrefixDigits.ToString()) & StringResources.ReadString(2903)
 
@@ -362,7 +362,7 @@ Friend NotInheritable Class SglnEpc
 	''' Creates an SGLN-195 object from the supplied URN
 	''' </summary>
 	''' <param name="urn">The URN representing a SGLN-195</param>
-	Public Shared Function Parse11(ByVal urn As String) As EpcTag
+	Public Shared Shadows Function Parse(ByVal urn As String) As EpcTag
 		Dim m As System.Text.RegularExpressions.Match
 		Dim uid As String
 		Dim filter As Byte

@@ -340,7 +340,7 @@ Friend NotInheritable Class Sgtin96
     ''' </summary>
     ''' <param name="uri">uri rendering of the tag as URN </param>
     ''' <returns> a new instance </returns>
-    Public Shared Function Parse8(ByVal uri As String) As EpcTag
+    Public Shared Shadows Function Parse(ByVal uri As String) As EpcTag
         ' Only URIs that match the pattern reach the splits and CByte/CULng conversions below.
         ' Anything else throws NamedResolverException.
         If Regex.Match(uri, StringResources.ReadString(31675)).Success Then
