@@ -68,7 +68,7 @@ Friend MustInherit Class ProtocolElement
     Public Function ToBytes() As Byte()
         Dim writer As New PacketWriter()
         WriteTo(writer)
-        Return writer.ToArray2()
+        Return writer.ToArray()
     End Function
 
     Public Sub WriteTo(ByVal writer As PacketWriter)

@@ -3,7 +3,7 @@
 ''' </summary>
 Friend NotInheritable Class ConnectionAttemptEvent
 	Inherits WideElement
-	Protected Friend Const Name2 As String = "ConnectionAttemptEvent"
+	Protected Friend Const ElementName As String = "ConnectionAttemptEvent"
 	Protected Friend Const TypeNumber As UInt16 = 256
 
 	Public Status As ReaderRegion
@@ -70,7 +70,7 @@ End Class
 ''' </summary>
 Friend NotInheritable Class ConnectionCloseEvent
 	Inherits WideElement
-	Protected Friend Const Name2 As String = "ConnectionCloseEvent"
+	Protected Friend Const ElementName As String = "ConnectionCloseEvent"
 	Protected Friend Const TypeNumber As UInt16 = 257
 
 	'--- properties ---
@@ -131,7 +131,7 @@ End Class
 ''' </summary>
 Friend NotInheritable Class LlrpStatus
 	Inherits WideElement
-	Protected Friend Const Name2 As String = "LLRPStatus"
+	Protected Friend Const ElementName As String = "LLRPStatus"
 	Protected Friend Const TypeNumber As UInt16 = 287
 
 	Public StatusCode As ResultCode
@@ -224,7 +224,7 @@ End Class
 ''' </summary>
 Friend NotInheritable Class FieldError
 	Inherits WideElement
-	Protected Friend Const Name2 As String = "FieldError"
+	Protected Friend Const ElementName As String = "FieldError"
 	Protected Friend Const TypeNumber As UInt16 = 288
 
 	Public FieldNumber As UInt16
@@ -296,7 +296,7 @@ End Class
 ''' </summary>
 Friend NotInheritable Class ParameterError
 	Inherits WideElement
-	Protected Friend Const Name2 As String = "ParameterError"
+	Protected Friend Const ElementName As String = "ParameterError"
 	Protected Friend Const TypeNumber As UInt16 = 289
 
 	Public ParameterType As UInt16

@@ -40,7 +40,7 @@ Friend NotInheritable Class PacketWriter
     ''' Gets the resulting collection of bytes. 
     ''' </summary>
     ''' <returns>The bytes as a byte array.</returns>
-    Public Function ToArray2() As Byte()
+    Public Function ToArray() As Byte()
         ' This returns the whole buffer from its start, however Position was moved, so bytes past
         ' a rewound Position still appear.
         Return DirectCast(_writer.BaseStream, System.IO.MemoryStream).ToArray()

@@ -100,7 +100,7 @@ Friend MustInherit Class ProtocolMessage
 	Public Function ToBytes() As Byte()
 		Dim writer As New PacketWriter()
 		WriteTo(writer)
-		Return writer.ToArray2()
+		Return writer.ToArray()
 	End Function
 
 	''' <summary>

@@ -30,13 +30,13 @@ Partial Friend NotInheritable Class RfidReader
         ParameterFactory.Register()
     End Sub
 
-    Friend Delegate Sub ConnectionChanged2(ByVal IsConnected As Boolean)
+    Friend Delegate Sub ConnectionChangedHandler(ByVal IsConnected As Boolean)
     Friend Delegate Sub TagReportHandler(ByVal sender As RfidReader, ByVal TagList As List(Of TagInfo))
     Friend Delegate Sub ReaderEventHandler(ByVal sender As RfidReader, ByVal Status As ReaderEventArgs)
 
-    Friend Event ConnectionChanged As ConnectionChanged2
+    Friend Event ConnectionChanged As ConnectionChangedHandler
     Friend Event TagRead2(ByVal sender As RfidReader, ByVal Tag As RfidReader.TagInfo)
-    Friend Event TagsRead2 As TagReportHandler
+    Friend Event TagsRead As TagReportHandler
 
     Friend Event StatusChanged As ReaderEventHandler
     Friend Event Idle(ByVal sender As RfidReader)
@@ -810,11 +810,11 @@ Partial Friend NotInheritable Class RfidReader
                 Me.SetStatus(RfidReader.ReaderEventArgs.Inventorying)
                 Me.StartInventory()
 
-            ' This runs on the thread executing Run, so TagsRead2 handlers must marshal to the
+            ' This runs on the thread executing Run, so TagsRead handlers must marshal to the
             ' Windows Forms UI thread before they touch controls.
             Case RfidReader.ReaderCommand.TagsRead
                 ' A tag was found
-                RaiseEvent TagsRead2(Me, TryCast(message.Payload, List(Of TagInfo)))
+                RaiseEvent TagsRead(Me, TryCast(message.Payload, List(Of TagInfo)))
 
             Case RfidReader.ReaderCommand.InventoryStop
                 ' Cancel search for a single tag
@@ -1450,7 +1450,7 @@ Partial Friend NotInheritable Class RfidReader
             Next
 
             ' The list is posted back to the queue rather than raised here, and only when the
-            ' status matches the embedded value. TagsRead2 fires for it on a later drain.
+            ' status matches the embedded value. TagsRead fires for it on a later drain.
             Select Case Me._status
                 Case CType(EmbeddedData.ReadInt32(1572), ReaderEventArgs)
                     Me._queue.Enqueue(New ReaderMessage(RfidReader.ReaderCommand.TagsRead, tags))

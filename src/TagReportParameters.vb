@@ -131,7 +131,7 @@ End Class
 ''' </summary>
 Friend NotInheritable Class EPCData
     Inherits WideElement
-    Protected Friend Const Name2 As String = "EPCData"
+    Protected Friend Const ElementName As String = "EPCData"
     Protected Friend Const TypeNumber As UShort = 241
 
     Public Epc As Segment

@@ -41,7 +41,7 @@ Public Class ReaderTests
     Public Sub MessageStringPrefixCountsUtf8Bytes()
         Dim writer As New Epc.PacketWriter()
         writer.Write("é")
-        Assert.Equal(New Byte() {0, 2, &HC3, &HA9}, writer.ToArray2())
+        Assert.Equal(New Byte() {0, 2, &HC3, &HA9}, writer.ToArray())
     End Sub
 
     ' The GRAI-170 partition table that decoding a reported GRAI tag rests on: company prefix and

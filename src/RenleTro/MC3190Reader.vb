@@ -34,7 +34,7 @@ Namespace Global.RenleTro
 			connector = New RfidReader(StringResources.ReadString(2382))
 			AddHandler connector.ConnectionChanged, AddressOf HandleConnectorConnectionLost
 			AddHandler connector.StatusChanged, AddressOf HandleConnectorConnectionFatalStop
-			AddHandler connector.TagsRead2, AddressOf HandleConnectorTagsRead
+			AddHandler connector.TagsRead, AddressOf HandleConnectorTagsRead
 
 		End Sub
 
