@@ -281,7 +281,7 @@ Friend NotInheritable Class GiaiTagId
         Return EmbeddedData.ReadInt32(11424) - PartitionDigitCounts(partition)
     End Function
 
-    Public Function IsValid4(ByVal assettypevalue As String) As Boolean
+    Public Function IsValidAssetReference(ByVal assettypevalue As String) As Boolean
         ' OrElse skips the length checks when the pattern fails. Otherwise the text must lie
         ' between a fixed minimum length and MaxAssetLength.
         If Not MatchesPattern(assettypevalue) OrElse Not ((If(EmbeddedData.ReadInt32(11428) > assettypevalue.Length, 1, 0) = EmbeddedData.ReadInt32(11432)) And (If(assettypevalue.Length > MaxAssetLength, 1, 0) = EmbeddedData.ReadInt32(11436))) Then
@@ -294,7 +294,7 @@ Friend NotInheritable Class GiaiTagId
         ' Whitespace is trimmed before validation, so it never counts toward the length limit.
         ' A Nothing value throws NullReferenceException here.
         assettypevalue = assettypevalue.Trim()
-        If Not IsValid4(assettypevalue) Then
+        If Not IsValidAssetReference(assettypevalue) Then
             Throw New DetailedResolverException(StringResources.ReadString(26334), StringResources.ReadString(27425), assettypevalue)
         End If
         Dim lbytes As Byte() = EncodeAscii(assettypevalue)
@@ -316,7 +316,7 @@ Friend NotInheritable Class GiaiTagId
         Catch ex As Exception
             Throw New DetailedResolverException(StringResources.ReadString(26334), StringResources.ReadString(28066), bytes)
         End Try
-        If Not IsValid4(lvalue) Then
+        If Not IsValidAssetReference(lvalue) Then
             Throw New DetailedResolverException(StringResources.ReadString(26334), StringResources.ReadString(27425), lvalue)
         End If
         Return lvalue

@@ -273,7 +273,7 @@ Friend NotInheritable Class GraiTag
     Public Property SerialString As String
         Get
             ' Reads go through FromBytes and writes through ToBytes, so the serial is checked
-            ' by IsValid2 in both directions.
+            ' by IsValidSerial in both directions.
             Return Me.GetField("([!""%-/0-9:-?A-Z_a-z]{1,16})", 0, 58, 0, New EpcTag2.BytesFormatter(AddressOf FromBytes))
         End Get
         Set(ByVal value As String)
@@ -474,7 +474,7 @@ Friend NotInheritable Class GraiTag
     ''' Checks whether the serial is valid, the serial has 0 to 16 characters
     ''' </summary>
     ''' <param name="serial">serial</param>
-    Public Shared Shadows Function IsValid2(ByVal serial As String) As Boolean
+    Public Shared Shadows Function IsValidSerial(ByVal serial As String) As Boolean
         ' A length is never negative, so only the upper bound of 16 has effect in the length
         ' test.
         If EpcTag.MatchesPattern(serial) AndAlso ((serial.Length < 0) = False And (serial.Length > 16) = False) Then
@@ -492,7 +492,7 @@ Friend NotInheritable Class GraiTag
         ' The serial is trimmed before the check, so leading and trailing spaces are dropped
         ' rather than rejected.
         serial = serial.Trim
-        If Not IsValid2(serial) Then
+        If Not IsValidSerial(serial) Then
             Throw New DetailedResolverException("(Pure-Identity) EPC Tag URI", "([!""%-/0-9:-?A-Z_a-z]{1,16})", serial)
         End If
 
@@ -524,7 +524,7 @@ Friend NotInheritable Class GraiTag
         End Try
 
         ' The decoded text must pass the same check as on encoding.
-        If Not IsValid2(serial) Then
+        If Not IsValidSerial(serial) Then
             Throw New DetailedResolverException("(Pure-Identity) EPC Tag URI", "([!""%-/0-9:-?A-Z_a-z]{1,16})", serial)
         End If
 

@@ -131,7 +131,7 @@ Friend NotInheritable Class SglnEpc
 		Me.CompanyPrefix = companyPrefixValue
 		Me.LocationReference = locationReferenceValue
 		' This default goes through ToBinary like any other extension, so it must satisfy
-		' IsValid3.
+		' IsValidExtension.
 		Me.Extension = StringResources.ReadString(5025)
 	End Sub
 
@@ -480,7 +480,7 @@ Friend NotInheritable Class SglnEpc
 	''' </summary>
 	''' <param name="value">The SGLN-195 extension to test</param>
 	''' <returns>True if this string is a valid SGLN-195 extension, otherwise false</returns>
-	Public Shared Function IsValid3(ByVal value As String) As Boolean
+	Public Shared Function IsValidExtension(ByVal value As String) As Boolean
 		Return EpcTag.MatchesPattern(value) AndAlso _
 		  (value.Length() >= EmbeddedData.ReadInt32(13888) And value.Length() <= EmbeddedData.ReadInt32(13896))
 	End Function
@@ -492,7 +492,7 @@ Friend NotInheritable Class SglnEpc
 		' Nothing is rejected here with a NullReferenceException from Trim. Surrounding
 		' whitespace is dropped before validation rather than refused.
 		value = value.Trim()
-		If Not IsValid3(value) Then
+		If Not IsValidExtension(value) Then
 			Throw New DetailedResolverException(StringResources.ReadString(26426), StringResources.ReadString(30325), CObj(value))
 		End If
 
@@ -517,7 +517,7 @@ Friend NotInheritable Class SglnEpc
 
 		' The decoded text must pass the same check as ToBinary's input, so a stored extension
 		' that breaks the rules fails on read.
-		If Not IsValid3(bcd_str) Then
+		If Not IsValidExtension(bcd_str) Then
 			Throw New DetailedResolverException(StringResources.ReadString(26426), StringResources.ReadString(30325), CObj(bcd_str))
 		End If
 		Return bcd_str
