@@ -1444,7 +1444,7 @@ Partial Friend NotInheritable Class RfidReader
                     Case ReaderEventArgs.Stopped
                         Exit Sub
                     Case ReaderEventArgs.Reading, ReaderEventArgs.Inventorying
-                        tags.Add(New TagInfo(AddressParser.Resolve(epc), CInt(rssi), CSByte(antenna)))
+                        tags.Add(New TagInfo(AddressParser.Resolve(epc), rssi, CSByte(antenna)))
                 End Select
 
             Next
