@@ -129,13 +129,7 @@ Friend NotInheritable Class BoundedQueue(Of T)
                 End If
             End While
             ' add an item to the queue
-            SyncLock SyncRoot
-                If ItemCount < MaxSize Then
-                    StoreItem(item)
-                    Return
-                End If
-            End SyncLock
-        Loop
+        Loop Until TryEnqueue(item)
     End Sub
 
     ''' <summary>
@@ -190,6 +184,7 @@ Friend NotInheritable Class BoundedQueue(Of T)
     ''' </summary>
     ''' <returns>The item removed from the queue.</returns>
     Public Function Dequeue(ByVal millisecondsTimeout As Integer) As T
+        Dim item As T
         Do
             While (ItemCount = EmbeddedData.ReadInt32(18292))
                 ' wait until the queue is not empty
@@ -198,10 +193,8 @@ Friend NotInheritable Class BoundedQueue(Of T)
                 End If
             End While
             ' remove an item from the queue
-            SyncLock SyncRoot
-                If ItemCount > 0 Then Return RemoveItem()
-            End SyncLock
-        Loop
+        Loop Until TryDequeue(item)
+        Return item
     End Function
 
     ''' <summary>
