@@ -500,9 +500,9 @@ Friend NotInheritable Class GraiTag
 
         'Convert the serial string into its binary representation
         Dim bytes = EpcTag.EncodeAscii(serial)
-        ' ReDim Preserve keeps the first 7 bytes and zero-fills the rest, so the result is
-        ' always 7 bytes whatever the serial length.
-        ReDim Preserve bytes(6) 'Return fixed array of 7 bytes
+        ' ReDim Preserve zero-fills after the serial, so the result is always 16 bytes, one for
+        ' each character the serial may have.
+        ReDim Preserve bytes(15) 'Return fixed array of 16 bytes
 
         Return bytes
     End Function

@@ -53,4 +53,11 @@ Public Class ReaderTests
         Assert.Equal(4, Epc.GraiTag.GetAssetNumberBits(0))
     End Sub
 
+    ' A GRAI serial of up to 16 characters is encoded whole, not cut to its first seven.
+    <Fact>
+    Public Sub GraiSerialKeepsAllSixteenCharacters()
+        Dim bytes As Byte() = Epc.GraiTag.ToBytes("ABCDEFGHIJKLMNOP")
+        Assert.Equal("ABCDEFGHIJKLMNOP", Text.Encoding.ASCII.GetString(bytes).TrimEnd(Chr(0)))
+    End Sub
+
 End Class
