@@ -82,7 +82,7 @@ Friend NotInheritable Class FixedFrequencyTable
 
     Public Sub New()
         MyBase.New()
-        Me.Frequencies = New List(Of UInt16)
+        Me.Frequencies = New List(Of UInt32)
     End Sub
 
     Protected Friend Sub New(ByVal lineReader As BigEndianReader)
@@ -116,8 +116,8 @@ Friend NotInheritable Class FixedFrequencyTable
     End Property
 
     Protected Overrides Sub ReadValue(ByVal lineReader As BigEndianReader, ByVal parameterLength As UInt16)
-        ' This table holds 16-bit values, unlike the 32-bit list in FrequencyHopTable.
-        Me.Frequencies = lineReader.ReadUInt16List
+        ' Like the list in FrequencyHopTable, this table holds 32-bit values.
+        Me.Frequencies = lineReader.ReadUInt32List
 
     End Sub
 
@@ -132,7 +132,7 @@ Friend NotInheritable Class FixedFrequencyTable
 
     '### --  Private Declarations & Constants
 #Region "Class Variables"
-    Public Frequencies As List(Of UInt16)
+    Public Frequencies As List(Of UInt32)
 #End Region
 
 End Class
