@@ -20,6 +20,11 @@ Friend NotInheritable Class UnknownMessage
         ' Payload is sized before ReadFrom so that it is never Nothing. ReadBody replaces it
         ' with the bytes actually read.
         ReDim Payload(EmbeddedData.ReadInt32(5744) - 1)
+        ' The type is peeked from the header first, so ReadHeader accepts it and the message is
+        ' written back with the type it came with.
+        Dim version, command As Byte
+        Dim messageLength, messageId As UInteger
+        ReadHeaderFields(msg, version, command, TypeValue, messageLength, messageId)
         ReadFrom(msg)
     End Sub
 
