@@ -81,6 +81,9 @@ Friend NotInheritable Class FrameReceiver
         Dim pointer As Long
         Dim cbArray As BigEndianReader = Nothing
         Dim RxFrame As ProtocolMessage
+        Dim version, command As Byte
+        Dim typeCode As UShort
+        Dim frameLength, frameId As UInteger
 
         Try
             ' Leftover bytes from the previous call go in front of the new chunk, so a frame split
@@ -96,6 +99,15 @@ Friend NotInheritable Class FrameReceiver
                 Catch parseEx As Exception
                     REM Incomplete frame: rewind and wait for more data
                     cbArray.Position = pointer
+                    ' A frame whose declared length is all here cannot grow: it is malformed, so
+                    ' it is passed over and the frames after it are still read.
+                    If cbArray.RemainingBytes >= 10 Then
+                        ProtocolMessage.ReadHeaderFields(cbArray, version, command, typeCode, frameLength, frameId)
+                        If cbArray.RemainingBytes >= Math.Max(frameLength, 10UI) Then
+                            cbArray.Position = pointer + Math.Max(frameLength, 10UI)
+                            Continue Do
+                        End If
+                    End If
                 End Try
                 ' A missing frame means the rest is incomplete. Stop here and keep those bytes.
                 If RxFrame Is Nothing Then
