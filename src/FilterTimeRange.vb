@@ -5,7 +5,7 @@ Friend NotInheritable Class FilterTimeRange
 	Inherits CommandMessage
 
 #Region "Fields"
-	Protected Friend Const ElementName As String = "MotoFilterTimeRange "
+	Protected Friend Const ElementName As String = "MotoFilterTimeRange"
 	Protected Friend Const ElementId As UInteger = 252
 	Public StartDay As ChecksumMode
 	Public EndDay As FrameType
