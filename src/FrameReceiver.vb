@@ -103,8 +103,9 @@ Friend NotInheritable Class FrameReceiver
                     ' it is passed over and the frames after it are still read.
                     If cbArray.RemainingBytes >= 10 Then
                         ProtocolMessage.ReadHeaderFields(cbArray, version, command, typeCode, frameLength, frameId)
-                        If cbArray.RemainingBytes >= Math.Max(frameLength, 10UI) Then
-                            cbArray.Position = pointer + Math.Max(frameLength, 10UI)
+                        frameLength = Math.Max(frameLength, 10UI)
+                        If cbArray.RemainingBytes >= frameLength Then
+                            cbArray.Position = pointer + frameLength
                             Continue Do
                         End If
                     End If
